@@ -25,6 +25,7 @@ Public Class PrintBackgroundFalse
             ' PageType and Collate. Blank slots keep Word's defaults, and moving a comma
             ' shifts a setting into another parameter.
             ProcessInfo.myWordDoc.PrintOut(, , ProcessInfo.myPrintOutRange, , , , , ProcessInfo.settingCopies, ProcessInfo.settingPages, ProcessInfo.PageType, , ProcessInfo.settingCollate)
+            isGood = True
 
         Catch ex As Exception
             Dim str1, str2, strDes As String
@@ -41,6 +42,7 @@ Public Class PrintBackgroundFalse
                 ' The fallback drops the range, copies, pages and collation settings, so Word
                 ' prints with its own defaults.
                 ProcessInfo.myWordDoc.PrintOut()
+                isGood = True
             Catch innerex As Exception
                 WriteToLog("PrintDOC", "Error Print Faild " & ex.Message)
             End Try

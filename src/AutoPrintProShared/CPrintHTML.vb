@@ -123,7 +123,7 @@ Public Class CPrintHTML
             ' Word quits only when no documents remain open.
             If wordapp.Documents.Count = 0 Then
                 wordapp.Quit(SaveChanges:=False, OriginalFormat:=Missing.Value, RouteDocument:=Missing.Value)
-                Runtime.InteropServices.Marshal.ReleaseComObject(wordapp)
+                YSUtil_DestroyComObject(wordapp)
             End If
         End If
         wordDoc = Nothing

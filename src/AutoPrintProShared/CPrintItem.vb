@@ -747,7 +747,7 @@ L0:
 
             myPresentation.Saved = Microsoft.Office.Core.MsoTriState.msoTrue
             myPresentation.Close()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(myPresentation)
+            ElnetoShared.CYSUtil.YSUtil_DestroyComObject(myPresentation)   ' Marshal.ReleaseComObject raises for a non-COM object under Mono
             myPresentation = Nothing
         End If
         debugSection = 8
@@ -1108,6 +1108,100 @@ L0:
 
         Return True
 
+    End Function
+
+    Public Function PrintDOC(ByVal fileName As String, ByVal removeHeaders As Boolean, ByVal mailboxOwnerName As String) As Boolean
+        On Error GoTo L0
+        PrintDOC = False
+
+        Dim debugSection As Integer = 2
+        Dim myWordDoc As Microsoft.Office.Interop.Word.Document
+        Dim myPrinters As CPrinterSettings
+        Dim myPageSettings As System.Drawing.Printing.PageSettings
+        Dim myPrinterSettings As System.Drawing.Printing.PrinterSettings
+        Dim myPrintFile As PrintBackgroundFalse
+        Dim myPassword As String = ""
+        Dim myPageTypes As Integer
+        Dim myPageFrom As Integer
+        Dim myPageTo As Integer
+
+        WriteToLog("PrintDOC", "Preparing to print " & fileName)
+        If Not OpenWord() Then
+            Exit Function
+        End If
+
+        debugSection = 4
+        myPrinters = New CPrinterSettings
+        myPageSettings = myPrinters.FetchPageSettings(ProcessInfo.Rule.SettingsPrinterName)
+        myPrinterSettings = myPrinters.FetchPrinterSettings(ProcessInfo.Rule.SettingsPrinterName)
+        myPrinters = Nothing
+        m_myWordApp.WordBasic.FilePrintSetup(Printer:=myPrinterSettings.PrinterName, DoNotSetAsSysDefault:=1)
+
+        debugSection = 6
+        If ProcessInfo.Rule.OptionsWordPassword <> "" Then
+            Dim myEncryption As New ElnetoRegistration.CEncryption
+            myPassword = myEncryption.Decrypt(ProcessInfo.Rule.OptionsWordPassword)
+            myEncryption = Nothing
+        End If
+        myWordDoc = m_myWordApp.Documents.Open(FileName:=fileName, ConfirmConversions:=False, ReadOnly:=True, AddToRecentFiles:=False, PasswordDocument:=myPassword, Visible:=True)
+
+        debugSection = 8
+        If removeHeaders Then
+            If ProcessInfo.Rule.OptionsRemoveEmailHeaderWanted Then
+                RemoveEmailHeader(myWordDoc)
+            End If
+            PrependAccountName(mailboxOwnerName, myWordDoc)
+            If ProcessInfo.Rule.OptionsAddPageNumbersToEmailsWanted Then
+                AddBasicPageNumbers(myWordDoc)
+            End If
+            myPageTypes = ProcessInfo.Rule.OptionsEmailPageTypes
+            myPageFrom = ProcessInfo.Rule.OptionsEmailPageFrom
+            myPageTo = ProcessInfo.Rule.OptionsEmailPageTo
+        Else
+            myPageTypes = ProcessInfo.Rule.OptionsWordPageTypes
+            myPageFrom = ProcessInfo.Rule.OptionsWordPageFrom
+            myPageTo = ProcessInfo.Rule.OptionsWordPageTo
+        End If
+
+        debugSection = 10
+        ChangeMargins(myWordDoc, myPageSettings)
+        If myPageSettings.Landscape Then
+            myWordDoc.PageSetup.Orientation = Microsoft.Office.Interop.Word.WdOrientation.wdOrientLandscape
+        Else
+            myWordDoc.PageSetup.Orientation = Microsoft.Office.Interop.Word.WdOrientation.wdOrientPortrait
+        End If
+
+        debugSection = 12
+        myPrintFile = New PrintBackgroundFalse
+        myPrintFile.ProcessInfo.myWordDoc = myWordDoc
+        ' A page range is printed only when both ends are given; otherwise the whole document prints.
+        If myPageFrom > 0 And myPageTo > 0 Then
+            myPrintFile.ProcessInfo.myPrintOutRange = Microsoft.Office.Interop.Word.WdPrintOutRange.wdPrintRangeOfPages
+            myPrintFile.ProcessInfo.settingPages = myPageFrom & "-" & myPageTo
+        Else
+            myPrintFile.ProcessInfo.myPrintOutRange = Microsoft.Office.Interop.Word.WdPrintOutRange.wdPrintAllDocument
+            myPrintFile.ProcessInfo.settingPages = ""
+        End If
+        myPrintFile.ProcessInfo.PageType = myPageTypes
+        myPrintFile.ProcessInfo.settingCopies = myPrinterSettings.Copies
+        myPrintFile.ProcessInfo.settingCollate = myPrinterSettings.Collate
+        PrintDOC = myPrintFile.PrintFile()
+        myPrintFile = Nothing
+        WriteToLog("PrintDOC", "Printed " & fileName & ": " & PrintDOC)
+
+        debugSection = 14
+        myWordDoc.Close(SaveChanges:=False)
+        ElnetoShared.CYSUtil.YSUtil_DestroyComObject(myWordDoc)
+        myWordDoc = Nothing
+        CloseWord()
+        Exit Function
+
+L0:
+        Dim errDescription As String
+        Dim myErr As ErrObject = Err()
+
+        errDescription = myErr.Description
+        ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred at line " & debugSection & ".  Reason: " & errDescription, MsgBoxResult.Ok, "AutoPrintPro.PrintDOC")
     End Function
 
     Private Function OpenWord() As Boolean
@@ -2487,9 +2581,21 @@ L0:
 
         Friend Declare Function GetTickCount Lib "kernel32" () As Integer
         Friend Declare Function GetLongPathName Lib "kernel32" Alias "GetLongPathNameA" (ByVal lpszShortPath As String, ByVal lpszLongPath As String, ByVal cchBuffer As Integer) As Integer
-        Friend Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
-        Friend Declare Function GetDefaultPrinter Lib "winspool.drv" Alias "GetDefaultPrinterA" (ByVal szPrinter As StringBuilder, ByRef bufferSize As Integer) As Boolean
-        Friend Declare Function SetDefaultPrinter Lib "winspool.drv" Alias "SetDefaultPrinterA" (ByVal szPrinter As String) As Boolean
+        ' shell32 and winspool are not to be had under Mono: these three do their work with Process.Start and CUPS.
+        ' The "print" verb hands the file to lp; any other starts the program (quotes and spaces trimmed) with its parameters.
+        Friend Shared Function ShellExecute(ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
+            Dim myProcess As Process = If(lpOperation = "print", Process.Start("lp", """" & lpFile & """"), Process.Start(lpFile.Trim().Trim(""""c).Trim(), lpParameters))
+            Return If(myProcess Is Nothing, SE_ERR_FNF, 33)   ' above 32 is success
+        End Function
+        Friend Shared Function GetDefaultPrinter(ByVal szPrinter As StringBuilder, ByRef bufferSize As Integer) As Boolean
+            szPrinter.Append(New System.Drawing.Printing.PrinterSettings().PrinterName)
+            Return szPrinter.Length > 0
+        End Function
+        Friend Shared Function SetDefaultPrinter(ByVal szPrinter As String) As Boolean
+            Dim myProcess As Process = Process.Start("lpoptions", "-d """ & szPrinter & """")
+            myProcess.WaitForExit()
+            Return myProcess.ExitCode = 0
+        End Function
 
     End Class
 

@@ -209,6 +209,7 @@ L0:
 188:        objWriter = New System.IO.StreamWriter(myXmlFileName)
 190:        xDoc = New Xml.Serialization.XmlSerializer(myPageSettings.GetType)
 
+            If printerSettings.Duplex = 0 Then printerSettings.Duplex = Duplex.Default ' Mono reports 0, which XmlSerializer refuses
 192:        xDoc.Serialize(objWriter, myPageSettings)
 
 194:        objWriter.Flush()
@@ -330,6 +331,7 @@ L0:
 194:        printerSettings.PrintFileName = "abc.txt"
 
 196:        xDoc = New Xml.Serialization.XmlSerializer(myPageSettings.GetType)
+            If printerSettings.Duplex = 0 Then printerSettings.Duplex = Duplex.Default ' Mono reports 0, which XmlSerializer refuses
 198:        xDoc.Serialize(objWriter, myPageSettings)
 200:        objWriter.Flush()
 202:        objWriter.Close()
@@ -410,6 +412,7 @@ L0:
         End If
 
 146:        xDoc = New Xml.Serialization.XmlSerializer(myPageSettings.GetType)
+            If printerSettings.Duplex = 0 Then printerSettings.Duplex = Duplex.Default ' Mono reports 0, which XmlSerializer refuses
 148:        xDoc.Serialize(objWriter, myPageSettings)
 150:        objWriter.Flush()
 152:        objWriter.Close()

@@ -1,0 +1,23 @@
+#!/usr/bin/env bash
+# Prepares this machine to build and run AutoPrintPro: Mono, Xvfb, CUPS with the cups-pdf
+# backend, and a default queue AutoPrintPDF whose jobs land as PDFs in $HOME/PDF. Safe to run twice.
+set -e
+need=""
+for p in mono-complete libgdiplus xvfb xauth cups printer-driver-cups-pdf; do
+  dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
+done
+if [ -n "$need" ]; then
+  apt-get update -qq
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
+fi
+if ! pgrep -x cupsd >/dev/null; then
+  cupsd
+fi
+for i in $(seq 1 100); do lpstat -r 2>/dev/null | grep -q "is running" && break; sleep 0.2; done
+if ! lpstat -p AutoPrintPDF >/dev/null 2>&1; then
+  lpadmin -p AutoPrintPDF -v cups-pdf:/ -m lsb/usr/cups-pdf/CUPS-PDF_noopt.ppd -E 2>/dev/null \
+    || lpadmin -p AutoPrintPDF -v cups-pdf:/ -E
+fi
+cupsenable AutoPrintPDF; cupsaccept AutoPrintPDF
+lpadmin -d AutoPrintPDF
+lpoptions -d AutoPrintPDF >/dev/null
