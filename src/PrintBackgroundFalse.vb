@@ -76,7 +76,6 @@ Public Class PrintBackgroundFalse
         Public ErrorText As String
 
         Public Sub New(ByVal fileName As String)
-            Me = New PassProccesStut
             InitialData()
         End Sub
 

@@ -3,13 +3,15 @@
 # backend, and a default queue AutoPrintPDF whose jobs land as PDFs in $HOME/PDF. Safe to run twice.
 set -e
 need=""
-for p in mono-complete libgdiplus xvfb xauth cups printer-driver-cups-pdf; do
+for p in mono-complete libgdiplus xvfb xauth cups printer-driver-cups-pdf poppler-utils; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
 fi
+# Each job's PDF is named "job_<id>-<title>.pdf", so no job overwrites another's.
+grep -q "^Label 1" /etc/cups/cups-pdf.conf || echo "Label 1" >> /etc/cups/cups-pdf.conf
 if ! pgrep -x cupsd >/dev/null; then
   cupsd
 fi

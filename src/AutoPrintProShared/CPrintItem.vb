@@ -997,7 +997,6 @@ L0:
             w.WriteLine("<Password>" & ProcessInfo.Rule.OptionsPDFPassword & "</Password>")
             pdfDPI = "300"
             w.WriteLine("<PDF_DPI>" & pdfDPI & "</PDF_DPI>")
-            myPrintFileName = myPrintFileName.Replace("&", "&amp;")  ' if theres a naked & char, it blows up the XML parser on input of it at print time
             WriteToLog("PrintItem", "New strPath: " & myPrintFileName)
             w.WriteLine("<FileToPrint>" & "CDATA[" & myPrintFileName & "]" & "</FileToPrint>")
 
