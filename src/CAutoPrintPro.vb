@@ -159,8 +159,8 @@ Error_Renamed:
             msg = "Shutdown"
             WriteToLog(msg, "AutoPrintPro is stopping")
 
-            ' Passes back the value read at explorer open. AdjustRegistryKey writes it only when
-            ' the current value is non-zero.
+            ' Passes back the value read at explorer open. AdjustRegistryKey writes it when the
+            ' current value differs.
             Call AdjustRegistryKey(GlobalShared.m_engine.olApp.Version, m_savedRegistryKey)
             GlobalShared.m_rdoSession = Nothing
 
@@ -1648,7 +1648,7 @@ Error_Renamed:
     ''' <summary>
     ''' Reads "Print Attachments" under
     ''' HKCU\Software\Microsoft\Office\&lt;major&gt;.0\Outlook\Printing and writes newValue only
-    ''' when the value read is non-zero. It returns the value read, or 0 when the key cannot be
+    ''' when the value read differs from it. It returns the value read, or 0 when the key cannot be
     ''' opened or an error is trapped. Version "16.0.5000.1000" gives
     ''' "Software\Microsoft\Office\16.0\Outlook\Printing".
     ''' </summary>
@@ -1670,7 +1670,7 @@ Error_Renamed:
         If result = 0 Then
             cntr = 8
             retval = myRegistry.GetLong("Print Attachments", 0)
-            If retval <> 0 Then
+            If retval <> newValue Then
                 cntr = 10
                 result = CInt(myRegistry.PutLong("Print Attachments", newValue))
             End If

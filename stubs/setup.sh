@@ -10,8 +10,14 @@ if [ -n "$need" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
 fi
-# Each job's PDF is named "job_<id>-<title>.pdf", so no job overwrites another's.
+# Each job's PDF is named "job_<id>-<title>.pdf", so no job overwrites another's; CUPS keeps each job's
+# document in /var/spool/cups (d<id>-001), so what was printed can be read back.
 grep -q "^Label 1" /etc/cups/cups-pdf.conf || echo "Label 1" >> /etc/cups/cups-pdf.conf
+if ! grep -q "^PreserveJobFiles Yes" /etc/cups/cupsd.conf; then
+  echo "PreserveJobFiles Yes" >> /etc/cups/cupsd.conf
+  pkill -x cupsd
+  while pgrep -x cupsd >/dev/null; do sleep 0.2; done
+fi
 if ! pgrep -x cupsd >/dev/null; then
   cupsd
 fi

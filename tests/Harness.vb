@@ -27,10 +27,10 @@ Public Class Harness
     ''' <summary>The button a dialog is answered with ("OK" always closes a plain message).</summary>
     Public Answer As String = "Yes"
     Public ReadOnly Dialogs As New List(Of String)
-    Private ReadOnly m_pdfsBefore As HashSet(Of String)
+    Private ReadOnly m_lastJobBefore As Integer
     Private m_watching As Boolean = True
 
-    Public Shared ReadOnly PdfFolder As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+    Public Const SpoolFolder As String = "/var/spool/cups"
 
     Public Sub New(Optional ownerName As String = "Test Owner")
         Directory.CreateDirectory(Work)
@@ -44,8 +44,7 @@ Public Class Harness
         OlApp = New Outlook.Application(ownerName)
         Inbox = OlApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
         Engine = New CEngine(OlApp)
-        Directory.CreateDirectory(PdfFolder)
-        m_pdfsBefore = New HashSet(Of String)(Directory.GetFiles(PdfFolder))
+        m_lastJobBefore = NewJobIds().DefaultIfEmpty(0).Max()
         Dim watcher As New Threading.Thread(AddressOf AnswerDialogs) With {.IsBackground = True}
         watcher.Start()
     End Sub
@@ -133,33 +132,27 @@ Public Class Harness
         TheModule.YSButtonAction(id, False)
     End Sub
 
-    ''' <summary>Waits for count new PDFs from the queue and answers their text, in job order.</summary>
-    Public Function Printed(count As Integer, Optional seconds As Integer = 60) As List(Of String)
+    ''' <summary>Waits for count new CUPS jobs and answers them in job order.</summary>
+    Public Function Jobs(count As Integer, Optional seconds As Integer = 30) As List(Of PrintJob)
         Dim deadline As Date = Now.AddSeconds(seconds)
-        Dim fresh As List(Of String)
-        Do
-            fresh = NewPdfs()
-            If fresh.Count >= count OrElse Now > deadline Then Exit Do
+        While NewJobIds().Count < count AndAlso Now < deadline
             Threading.Thread.Sleep(250)
-        Loop
+        End While
         Threading.Thread.Sleep(500)
-        Assert.Equal(count, NewPdfs().Count)
-        Return fresh.Select(Function(pdf) PdfText(pdf)).ToList()
+        Dim ids As List(Of Integer) = NewJobIds()
+        Assert.Equal(count, ids.Count)
+        Return ids.Select(Function(id) New PrintJob(id)).ToList()
     End Function
 
     ''' <summary>Asserts that no job came out within a few seconds.</summary>
     Public Sub NothingPrinted()
-        Threading.Thread.Sleep(4000)
-        Assert.Empty(NewPdfs())
+        Threading.Thread.Sleep(3000)
+        Assert.Empty(NewJobIds())
     End Sub
 
-    Private Function NewPdfs() As List(Of String)
-        Return Directory.GetFiles(PdfFolder, "job_*.pdf").Where(Function(f) Not m_pdfsBefore.Contains(f)) _
-            .OrderBy(Function(f) CInt(Path.GetFileName(f).Split("-"c)(0).Substring(4))).ToList()
-    End Function
-
-    Public Shared Function PdfText(pdf As String) As String
-        Return Run("pdftotext", "-layout """ & pdf & """ -")
+    Private Function NewJobIds() As List(Of Integer)
+        Return Directory.GetFiles(SpoolFolder, "d*-001").Select(Function(f) CInt(Path.GetFileName(f).Substring(1, 5))) _
+            .Where(Function(id) id > m_lastJobBefore).OrderBy(Function(id) id).ToList()
     End Function
 
     Public Shared Function Run(program As String, arguments As String) As String
@@ -230,4 +223,29 @@ Public Class Harness
             Next
         End While
     End Sub
+End Class
+
+''' <summary>A job that CUPS took: its attributes (as ipptool shows them) and the document it was given.</summary>
+Public Class PrintJob
+    Public ReadOnly Id As Integer
+    Public ReadOnly Attributes As String
+    Public ReadOnly Document As Byte()
+
+    Public Sub New(id As Integer)
+        Me.Id = id
+        Attributes = Harness.Run("ipptool", "-tv ipp://localhost/jobs/" & id & " get-job-attributes.test")
+        Document = File.ReadAllBytes(Harness.SpoolFolder & "/d" & id.ToString("00000") & "-001")
+    End Sub
+
+    Public ReadOnly Property Text As String
+        Get
+            Return Encoding.UTF8.GetString(Document)
+        End Get
+    End Property
+
+    ''' <summary>An attribute's value, e.g. "2-3" for page-ranges, or "" when the job has none.</summary>
+    Public Function Attribute(name As String) As String
+        Dim found = RegularExpressions.Regex.Match(Attributes, "^\s*" & name & " \([^)]*\) = (.*)$", RegularExpressions.RegexOptions.Multiline)
+        Return If(found.Success, found.Groups(1).Value.Trim(), "")
+    End Function
 End Class
