@@ -29,6 +29,7 @@ Public Class Harness
     Public ReadOnly Dialogs As New List(Of String)
     Private ReadOnly m_lastJobBefore As Integer
     Private m_watching As Boolean = True
+    Private m_watcher As Threading.Thread
 
     Public Const SpoolFolder As String = "/var/spool/cups"
 
@@ -45,8 +46,11 @@ Public Class Harness
         Inbox = OlApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
         Engine = New CEngine(OlApp)
         m_lastJobBefore = NewJobIds().DefaultIfEmpty(0).Max()
-        Dim watcher As New Threading.Thread(AddressOf AnswerDialogs) With {.IsBackground = True}
-        watcher.Start()
+        For Each pageSettings In Directory.GetFiles(YSUtil_GetAppDataFolder(False), "PageSettings - *.xml")
+            File.Delete(pageSettings)
+        Next
+        m_watcher = New Threading.Thread(AddressOf AnswerDialogs) With {.IsBackground = True}
+        m_watcher.Start()
     End Sub
 
     Public Property Setting(key As String) As String
@@ -68,6 +72,7 @@ Public Class Harness
     Public Sub Dispose() Implements IDisposable.Dispose
         If TheModule IsNot Nothing Then TheModule.YSShutdown()
         m_watching = False
+        m_watcher.Join()
     End Sub
 
     ''' <summary>A rule that prints on the test printer and watches the Inbox.</summary>
@@ -144,10 +149,10 @@ Public Class Harness
         Return ids.Select(Function(id) New PrintJob(id)).ToList()
     End Function
 
-    ''' <summary>Asserts that no job came out within a few seconds.</summary>
-    Public Sub NothingPrinted()
+    ''' <summary>Asserts that no job beyond the first jobsSoFar came out within a few seconds.</summary>
+    Public Sub NothingPrinted(Optional jobsSoFar As Integer = 0)
         Threading.Thread.Sleep(3000)
-        Assert.Empty(NewJobIds())
+        Assert.Equal(jobsSoFar, NewJobIds().Count)
     End Sub
 
     Private Function NewJobIds() As List(Of Integer)
@@ -198,31 +203,33 @@ Public Class Harness
         Return Encoding.UTF8.GetBytes(text)
     End Function
 
-    ''' <summary>Answers every message box the module shows and keeps its text.</summary>
+    ''' <summary>Answers every dialog the module shows with Answer or OK, and keeps each message box's text.</summary>
     Private Sub AnswerDialogs()
         Dim textField = GetType(Form).Assembly.GetType("System.Windows.Forms.MessageBox+MessageBoxForm").GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         While m_watching
             Threading.Thread.Sleep(100)
             For Each dialog In Application.OpenForms.Cast(Of Form)().ToList()
-                If dialog.GetType().Name <> "MessageBoxForm" OrElse Not dialog.IsHandleCreated Then Continue For
+                If Not dialog.IsHandleCreated Then Continue For
                 Try
                     dialog.Invoke(Sub()
-                                      For Each choice In dialog.Controls.OfType(Of Button)()
-                                          Dim caption As String = choice.Text.Replace("&", "")
-                                          If caption = Answer OrElse caption = "OK" Then
-                                              SyncLock Dialogs
-                                                  Dialogs.Add(CStr(textField.GetValue(dialog)))
-                                              End SyncLock
-                                              choice.PerformClick()
-                                              Exit For
-                                          End If
-                                      Next
+                                      Dim choice = AllControls(dialog).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = Answer OrElse b.Text.Replace("&", "") = "OK")
+                                      If choice Is Nothing Then Exit Sub
+                                      If dialog.GetType().Name = "MessageBoxForm" Then
+                                          SyncLock Dialogs
+                                              Dialogs.Add(CStr(textField.GetValue(dialog)))
+                                          End SyncLock
+                                      End If
+                                      choice.PerformClick()
                                   End Sub)
                 Catch ex As InvalidOperationException
                 End Try
             Next
         End While
     End Sub
+
+    Private Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
 End Class
 
 ''' <summary>A job that CUPS took: its attributes (as ipptool shows them) and the document it was given.</summary>

@@ -140,6 +140,7 @@ Public Class CPrintItem
             If DoPrintingWithOutlook Then
                 ProcessInfo.RDOMail.PrintOut()
                 printSuccess = True
+                ProcessInfo.HasPrinted = True
             Else
                 'Print with Gnostice 
                 debugSection = 120
@@ -2204,6 +2205,7 @@ L0:
             If DoPrintingWithOutlook Then
                 myRDOEmail.PrintOut()
                 printSuccess = True
+                ProcessInfo.HasPrinted = True
             Else
                 'Print with Gnostice 
                 debugSection = 120
@@ -2582,9 +2584,11 @@ L0:
         Friend Declare Function GetLongPathName Lib "kernel32" Alias "GetLongPathNameA" (ByVal lpszShortPath As String, ByVal lpszLongPath As String, ByVal cchBuffer As Integer) As Integer
         ' shell32 and winspool are not to be had under Mono: these three do their work with Process.Start and CUPS.
         ' The "print" verb hands the file to lp; any other starts the program (quotes and spaces trimmed) with its parameters.
+        ' A program started under Mono may not show its name in the process list at once, so this waits for it to end.
         Friend Shared Function ShellExecute(ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
-            Dim myProcess As Process = If(lpOperation = "print", Process.Start("lp", """" & lpFile & """"), Process.Start(lpFile.Trim().Trim(""""c).Trim(), lpParameters))
-            Return If(myProcess Is Nothing, SE_ERR_FNF, 33)   ' above 32 is success
+            Dim myProcess As Process = If(lpOperation = "print", Process.Start("lp", """" & lpFile & """"), Process.Start(lpFile.Trim().Trim(""""c).Trim().Replace("\"c, IO.Path.DirectorySeparatorChar), lpParameters))
+            myProcess.WaitForExit()
+            Return 33   ' above 32 is success
         End Function
         Friend Shared Function GetDefaultPrinter(ByVal szPrinter As StringBuilder, ByRef bufferSize As Integer) As Boolean
             szPrinter.Append(New System.Drawing.Printing.PrinterSettings().PrinterName)

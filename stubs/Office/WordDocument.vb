@@ -139,7 +139,7 @@ Namespace Microsoft.Office.Interop.Word
                     text = m_window.Selection.Text
                     If Not text.EndsWith(vbCr) Then text &= vbCr
                 Case WdPrintOutRange.wdPrintCurrentPage
-                    pageList = CStr(LayOut(m_text.Substring(0, m_window.Selection.StartOffset)).Count)
+                    pageList = CStr(LayOut(m_text.Substring(0, m_window.Selection.StartOffset) & vbCr).Count)
                 Case WdPrintOutRange.wdPrintFromTo
                     If IsGiven(From) Then pageList = CStr(From) & "-" & If(IsGiven([To]), CStr([To]), "")
                 Case WdPrintOutRange.wdPrintRangeOfPages

@@ -1,8 +1,9 @@
 ' Stand-in for Microsoft.Office.Interop.Word (the Word host program): how Word reads a file into a
 ' document. Each type gives the file's text as paragraphs:
 '   HTML, HTM: the text without markup (HtmlAgilityPack): entities decoded, spaces collapsed,
-'     block elements start a new paragraph, <br> ends one, <pre> keeps its lines, table cells are
-'     separated by tabs; <img> elements are the pictures and <table> elements the tables.
+'     block elements start a new paragraph (an empty <p> is an empty one), <br> ends one, <pre>
+'     keeps its lines, table cells are separated by tabs; <img> elements are the pictures and
+'     <table> elements the tables.
 '   MHT, MHTML: the same from its text/html part (MimeKit), else its plain text part.
 '   XML: each piece of text between tags is a paragraph.
 '   TXT: each line is a paragraph.
@@ -94,13 +95,17 @@ Namespace Microsoft.Office.Interop.Word
         End Function
 
         Private Sub ReadMhtml(path As String, content As DocumentContent)
-            Dim message As MimeKit.MimeMessage
-            Using stream As FileStream = File.OpenRead(path)
-                message = MimeKit.MimeMessage.Load(stream)
-            End Using
-            If message.HtmlBody IsNot Nothing Then
+            Dim message As MimeKit.MimeMessage = Nothing
+            Try
+                Using stream As FileStream = File.OpenRead(path)
+                    message = MimeKit.MimeMessage.Load(stream)
+                End Using
+            Catch ex As FormatException
+                ' No MIME headers: handled below as plain HTML.
+            End Try
+            If message IsNot Nothing AndAlso message.HtmlBody IsNot Nothing Then
                 ReadHtml(message.HtmlBody, content)
-            ElseIf message.TextBody IsNot Nothing Then
+            ElseIf message IsNot Nothing AndAlso message.TextBody IsNot Nothing Then
                 content.Text = LinesText(message.TextBody)
             Else
                 ' Not a MIME file after all: read it as the HTML it then holds.
@@ -168,9 +173,14 @@ Namespace Microsoft.Office.Interop.Word
                     m_tableDepth += 1
                     If m_tableDepth = 1 Then table = New TableContent With {.Start = m_text.Length}
                 End If
+                Dim textBefore As Integer = m_text.Length
                 For Each child As HtmlNode In node.ChildNodes
                     Walk(child)
                 Next
+                If name = "p" AndAlso m_text.Length = textBefore AndAlso m_paragraph.Length = 0 Then
+                    ' An empty <p></p> is an empty paragraph, as Word shows it (a blank line).
+                    EndParagraph()
+                End If
                 If isBlock Then SoftBreak()
                 If name = "pre" Then m_preDepth -= 1
                 If name = "table" Then

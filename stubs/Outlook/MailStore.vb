@@ -1,8 +1,6 @@
 ' Stand-in for the MAPI message store that Outlook and Redemption both work on: one in-memory
 ' store (its folders and messages) shared by the Outlook object model and the Redemption
 ' objects of this assembly, so that both see the same folders, messages and ids.
-Imports System.IO
-
 Namespace Microsoft.Office.Interop.Outlook
 
     ''' <summary>The one message store: owner, root folder, default folders, ids.</summary>
@@ -10,24 +8,21 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ReadOnly StoreID As String
         Public ReadOnly Name As String
         Public ReadOnly OwnerName As String
-        Public ReadOnly OwnerAddress As String
         Public ReadOnly Root As FolderData
         Public ReadOnly DefaultFolders As New Dictionary(Of Integer, FolderData)
         Private ReadOnly m_folders As New Dictionary(Of String, FolderData)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly m_messages As New Dictionary(Of String, MessageData)(StringComparer.OrdinalIgnoreCase)
 
-        Public Sub New(storeName As String, ownerName As String, ownerAddress As String)
+        Public Sub New(storeName As String, ownerName As String)
             Me.StoreID = NewID()
             Me.Name = storeName
             Me.OwnerName = ownerName
-            Me.OwnerAddress = ownerAddress
             Root = New FolderData(Me, Nothing, storeName)
             m_folders.Add(Root.EntryID, Root)
-            ' The values are Outlook's OlDefaultFolders.
-            DefaultFolders.Add(6, Root.AddFolder("Inbox"))
-            DefaultFolders.Add(16, Root.AddFolder("Drafts"))
-            DefaultFolders.Add(5, Root.AddFolder("Sent Items"))
-            DefaultFolders.Add(3, Root.AddFolder("Deleted Items"))
+            DefaultFolders.Add(OlDefaultFolders.olFolderInbox, Root.AddFolder("Inbox"))
+            DefaultFolders.Add(OlDefaultFolders.olFolderDrafts, Root.AddFolder("Drafts"))
+            DefaultFolders.Add(OlDefaultFolders.olFolderSentMail, Root.AddFolder("Sent Items"))
+            DefaultFolders.Add(OlDefaultFolders.olFolderDeletedItems, Root.AddFolder("Deleted Items"))
         End Sub
 
         ''' <summary>A new entry id: a hex string.</summary>

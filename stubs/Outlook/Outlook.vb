@@ -34,7 +34,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Sub
 
         Public Sub New(ownerName As String)
-            m_store = New MailStore("Mailbox", ownerName, "")
+            m_store = New MailStore("Mailbox", ownerName)
             m_namespace = New [NameSpace](m_store)
             m_explorer = New Explorer(m_store)
         End Sub
@@ -205,7 +205,10 @@ Namespace Microsoft.Office.Interop.Outlook
                 Dim found As FolderData = Nothing
                 If TypeOf Index Is String Then
                     For Each candidate As FolderData In List
-                        If String.Equals(candidate.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then found = candidate
+                        If String.Equals(candidate.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then
+                            found = candidate
+                            Exit For
+                        End If
                     Next
                 ElseIf CInt(Index) >= 1 AndAlso CInt(Index) <= List.Count Then
                     found = List(CInt(Index) - 1)

@@ -101,7 +101,7 @@ Namespace Redemption
         ''' <summary>The store owner.</summary>
         Public ReadOnly Property CurrentUser As RDOAddressEntry
             Get
-                Return New RDOAddressEntry(Store.OwnerName, Store.OwnerAddress)
+                Return New RDOAddressEntry(Store.OwnerName, "")
             End Get
         End Property
     End Class
@@ -152,7 +152,7 @@ Namespace Redemption
 
         Public ReadOnly Property Owner As RDOAddressEntry
             Get
-                Return New RDOAddressEntry(Data.OwnerName, Data.OwnerAddress)
+                Return New RDOAddressEntry(Data.OwnerName, "")
             End Get
         End Property
     End Class
