@@ -28,4 +28,6 @@ if ! lpstat -p AutoPrintPDF >/dev/null 2>&1; then
 fi
 cupsenable AutoPrintPDF; cupsaccept AutoPrintPDF
 lpadmin -d AutoPrintPDF
+# pdftocairo keeps the text of a job readable (pdftotext) in the PDF that cups-pdf writes.
+lpadmin -p AutoPrintPDF -o pdftops-renderer-default=pdftocairo
 lpoptions -d AutoPrintPDF >/dev/null

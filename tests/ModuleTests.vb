@@ -31,7 +31,7 @@ Public Class ModuleTests
     End Sub
 
     <Fact>
-    Public Sub ExplorerOpenAddsButtonsSubscribesOncePerOpenableFolderAndClearsPrintAttachments()
+    Public Sub ExplorerOpenAddsButtonsSubscribesOncePerOpenableFolderAndTurnsOffPrintAttachments()
         Using printing = Registry.CurrentUser.CreateSubKey(PrintingKey)
             printing.SetValue("Print Attachments", 1)
         End Using
@@ -52,9 +52,21 @@ Public Class ModuleTests
             Assert.False(File.Exists(leftover))
             Assert.True(Directory.Exists(YSUtil_GetTempFolderPath()))
             Assert.Equal(0, Registry.CurrentUser.OpenSubKey(PrintingKey).GetValue("Print Attachments"))
+        End Using
+        Registry.CurrentUser.DeleteSubKeyTree(PrintingKey, False)
+    End Sub
+
+    <Fact>
+    Public Sub ShutdownHandsBackTheSavedPrintAttachmentsValue()
+        Using printing = Registry.CurrentUser.CreateSubKey(PrintingKey)
+            printing.SetValue("Print Attachments", 1)
+        End Using
+        Using host As New Harness()
+            host.Start()
 
             host.TheModule.YSShutdown()
             host.TheModule = Nothing
+
             Assert.Equal(1, Registry.CurrentUser.OpenSubKey(PrintingKey).GetValue("Print Attachments"))
             Assert.Contains("Shutdown: AutoPrintPro is stopping", host.Engine.LogLines)
         End Using

@@ -145,7 +145,7 @@ Public Class PrintPipelineTests
     End Sub
 
     <Fact>
-    Public Sub OfficeAttachmentsPrintThroughTheirPrograms()
+    Public Sub OtherAttachmentKindsPrintThroughTheirPrograms()
         Using host As New Harness()
             Dim rule = AttachmentsRule(host)
             rule.OptionsExcelWorksheetsToPrint = -1
@@ -153,16 +153,17 @@ Public Class PrintPipelineTests
             Dim xlsx As Byte() = Harness.MakeZip(Files("xl/workbook.xml", Harness.Bytes(
                 "<workbook xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main""><sheets><sheet name=""Alpha"" sheetId=""1""/><sheet name=""Beta"" sheetId=""2""/><sheet name=""Gamma"" sheetId=""3""/></sheets></workbook>")))
             Dim pptx As Byte() = Harness.MakeZip(Files("ppt/slides/slide1.xml", Harness.Bytes("<p:sld/>"), "ppt/slides/slide2.xml", Harness.Bytes("<p:sld/>")))
-            Dim mail = host.AddMail("Office", attachments:=Files("book.xlsx", xlsx, "deck.pptx", pptx, "flyer.pub", Harness.Bytes("pub")))
+            Dim mail = host.AddMail("Office", attachments:=Files("book.xlsx", xlsx, "deck.pptx", pptx, "flyer.pub", Harness.Bytes("pub"), "notes.log", Harness.Bytes("log lines")))
             host.Start()
 
             host.NewItemEvent(mail)
 
-            Dim jobs = host.Jobs(3)
+            Dim jobs = host.Jobs(4)
             Assert.Contains("Gamma", jobs(0).Text)
             Assert.DoesNotContain("Alpha", jobs(0).Text)
             Assert.StartsWith("%PDF", jobs(1).Text)
             Assert.Contains("flyer.pub", jobs(2).Text)
+            Assert.Equal("log lines", jobs(3).Text)
         End Using
     End Sub
 

@@ -2506,6 +2506,8 @@ L0:
                 If temp.Contains("print") Then bol_success = True
                 lngFunctionNo = lngFunctionNo + 1
             Next
+            ' Mono offers no verbs: there the shell's print verb is ShellExecute's "print", which hands the file to lp.
+            If startinfo.Verbs.Length = 0 Then Return SafeNativeMethods.ShellExecute(0, "print", fn, "", "", 0) > 32
         End If
 
         If bol_success Then
