@@ -73,6 +73,7 @@ Public Class Harness
         If TheModule IsNot Nothing Then TheModule.YSShutdown()
         m_watching = False
         m_watcher.Join()
+        DeleteSetting(YSUtil_GetAppTitle(), "AutoPrintPro")
     End Sub
 
     ''' <summary>A rule that prints on the test printer and watches the Inbox.</summary>
