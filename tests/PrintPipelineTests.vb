@@ -75,17 +75,23 @@ Public Class PrintPipelineTests
     End Sub
 
     <Fact>
-    Public Sub TheFilterAndTheExceptionsListChooseTheAttachments()
+    Public Sub TheFilterTheExceptionsListAndInlineImagesChooseTheAttachments()
         Using host As New Harness()
             host.SaveRules(AttachmentsRule(host, "*.pdf"))
             Dim pdf As Byte() = File.ReadAllBytes(host.MakePdf("a.pdf", 1))
             Dim first = host.AddMail("Scans", attachments:=Files("scan.pdf", pdf, "photo.png", Harness.MakePng()))
             Dim second = host.AddMail("More scans", attachments:=Files("private-scan.pdf", pdf))
+            Dim inline = host.AddEml("From: sam@example.com" & vbCrLf & "Subject: Logo" & vbCrLf & "MIME-Version: 1.0" & vbCrLf &
+                "Content-Type: multipart/related; boundary=""r1""" & vbCrLf & vbCrLf & "--r1" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf &
+                "<p>Our logo <img src=""cid:logo1""></p>" & vbCrLf & "--r1" & vbCrLf & "Content-Type: application/pdf; name=""logo.pdf""" & vbCrLf &
+                "Content-ID: <logo1>" & vbCrLf & "Content-Disposition: inline; filename=""logo.pdf""" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf &
+                Convert.ToBase64String(pdf) & vbCrLf & "--r1--" & vbCrLf)
             host.Setting("ExceptionsList") = "private*; *.exe"
             host.Start()
 
             host.NewItemEvent(first)
             host.NewItemEvent(second)
+            host.NewItemEvent(inline)
 
             Assert.Equal(pdf, host.Jobs(1)(0).Document)
         End Using

@@ -54,4 +54,33 @@ Public Class RulesTests
             Assert.Contains("entryId=""" & host.Inbox.EntryID & """", File.ReadAllText(host.Setting("FileSettingsLocation")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RulesAreFoundRemovedAndCopiedByTheirIds()
+        Using host As New Harness()
+            Dim rules As New CRules()
+            Dim first = host.NewRule("First")
+            first.RuleId = 7
+            first.OptionsPDFPageFrom = 4
+            first.DateLastUsed = New Date(2020, 1, 2)
+            Dim second = host.NewRule("Second")
+            second.RuleId = 7
+            rules.Add(first)
+            rules.Add(second)
+
+            Assert.Same(first, rules.Find(7))
+            Assert.Same(second, rules.FindByTag("Second"))
+            rules.RemoveByRuleId(7)
+            Assert.Equal(1, rules.Count())
+            Assert.Same(first, rules.Item(0))
+
+            Dim copy As New CRule With {.RuleId = 9}
+            Assert.True(first.CopyRuleTo(copy))
+            Assert.Equal(9, copy.RuleId)
+            Assert.Equal(Date.MinValue, copy.DateLastUsed)
+            Assert.Equal(4, copy.OptionsPDFPageFrom)
+            Assert.Equal(first.MonitoredFolderList.Item(0).EntryId, copy.MonitoredFolderList.Item(0).EntryId)
+            Assert.NotSame(first.MonitoredFolderList.Item(0), copy.MonitoredFolderList.Item(0))
+        End Using
+    End Sub
 End Class
