@@ -3,7 +3,7 @@
 # backend, and a default queue AutoPrintPDF whose jobs land as PDFs in $HOME/PDF. Safe to run twice.
 set -e
 need=""
-for p in mono-complete libgdiplus xvfb xauth cups printer-driver-cups-pdf poppler-utils; do
+for p in mono-complete libgdiplus xvfb xauth cups cups-ipp-utils printer-driver-cups-pdf poppler-utils; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
@@ -15,7 +15,7 @@ fi
 grep -q "^Label 1" /etc/cups/cups-pdf.conf || echo "Label 1" >> /etc/cups/cups-pdf.conf
 if ! grep -q "^PreserveJobFiles Yes" /etc/cups/cupsd.conf; then
   echo "PreserveJobFiles Yes" >> /etc/cups/cupsd.conf
-  pkill -x cupsd
+  pkill -x cupsd || true
   while pgrep -x cupsd >/dev/null; do sleep 0.2; done
 fi
 if ! pgrep -x cupsd >/dev/null; then
