@@ -193,12 +193,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
         ''' <summary>By name (without case) or 1-based index; raises when there is no such folder.</summary>
         Default Public ReadOnly Property Item(Index As Object) As MAPIFolder
             Get
@@ -398,14 +392,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Set(value As String)
                 Data.CategoryText = value
             End Set
-        End Property
-
-        ''' <summary>The folder of the item.</summary>
-        Public ReadOnly Property Parent As Object
-            Get
-                If Data.Stored.Folder Is Nothing Then Return Nothing
-                Return New Folder(Data.Stored.Folder)
-            End Get
         End Property
 
         Public ReadOnly Property Attachments As Attachments

@@ -250,12 +250,6 @@ Namespace Redemption
             End Set
         End Property
 
-        Public ReadOnly Property ReceivedTime As Date
-            Get
-                Return Data.ReceivedTime
-            End Get
-        End Property
-
         Public Property SenderName As String
             Get
                 Return Data.SenderName
@@ -314,29 +308,11 @@ Namespace Redemption
             End Set
         End Property
 
-        Public ReadOnly Property Body As String
-            Get
-                Return Data.Body
-            End Get
-        End Property
-
-        Public ReadOnly Property HTMLBody As String
-            Get
-                Return Data.HTMLBody
-            End Get
-        End Property
-
         ''' <summary>Outlook's body format: 1 plain text, 2 HTML.</summary>
         Public ReadOnly Property BodyFormat As Integer
             Get
                 If Data.HTMLBody <> "" Then Return 2
                 Return 1
-            End Get
-        End Property
-
-        Public ReadOnly Property Saved As Boolean
-            Get
-                Return Data.Stored.Saved
             End Get
         End Property
 
