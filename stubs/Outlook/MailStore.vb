@@ -117,6 +117,12 @@ Namespace Microsoft.Office.Interop.Outlook
             Return child
         End Function
 
+        ''' <summary>The message at a 1-based position, as the Items collections of both views index it.</summary>
+        Public Function MessageAt(position As Integer) As MessageData
+            If position < 1 OrElse position > Messages.Count Then Throw New IndexOutOfRangeException("Array index out of bounds.")
+            Return Messages(position - 1)
+        End Function
+
         ''' <summary>Files the message here (out of any other folder); it gets an entry id if it has none.</summary>
         Public Sub AddMessage(message As MessageData)
             If message.Folder IsNot Nothing Then message.Folder.Messages.Remove(message)

@@ -235,9 +235,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Default Public ReadOnly Property Item(Index As Object) As Object
             Get
-                Dim position As Integer = CInt(Index)
-                If position < 1 OrElse position > m_folder.Messages.Count Then Throw New IndexOutOfRangeException("Array index out of bounds.")
-                Return New MailItem(m_folder.Messages(position - 1))
+                Return New MailItem(m_folder.MessageAt(CInt(Index)))
             End Get
         End Property
 

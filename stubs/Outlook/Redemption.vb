@@ -225,9 +225,7 @@ Namespace Redemption
 
         Default Public ReadOnly Property Item(Index As Object) As RDOMail
             Get
-                Dim position As Integer = CInt(Index)
-                If position < 1 OrElse position > m_folder.Messages.Count Then Throw New IndexOutOfRangeException("Array index out of bounds.")
-                Return New RDOMail(m_folder.Messages(position - 1))
+                Return New RDOMail(m_folder.MessageAt(CInt(Index)))
             End Get
         End Property
     End Class
