@@ -1,9 +1,9 @@
 #!/usr/bin/env bash
-# Prepares this machine to build and run AutoPrintPro: Mono, Xvfb, CUPS with the cups-pdf
+# Prepares this machine to build and run AutoPrintPro: Mono, Xvfb, xdotool, CUPS with the cups-pdf
 # backend, and a default queue AutoPrintPDF whose jobs land as PDFs in $HOME/PDF. Safe to run twice.
 set -e
 need=""
-for p in mono-complete libgdiplus xvfb xauth cups cups-ipp-utils printer-driver-cups-pdf poppler-utils; do
+for p in mono-complete libgdiplus xvfb xauth xdotool cups cups-ipp-utils printer-driver-cups-pdf poppler-utils; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
