@@ -16,9 +16,10 @@ grep -q "^Label 1" /etc/cups/cups-pdf.conf || echo "Label 1" >> /etc/cups/cups-p
 if ! grep -q "^PreserveJobFiles Yes" /etc/cups/cupsd.conf; then
   echo "PreserveJobFiles Yes" >> /etc/cups/cupsd.conf
   pkill -x cupsd || true
-  while pgrep -x cupsd >/dev/null; do sleep 0.2; done
+  while pgrep -r R,S,D -x cupsd >/dev/null; do sleep 0.2; done
 fi
-if ! pgrep -x cupsd >/dev/null; then
+# A killed cupsd stays a zombie until it is reaped, so only a live one counts as running.
+if ! pgrep -r R,S,D -x cupsd >/dev/null; then
   cupsd
 fi
 for i in $(seq 1 100); do lpstat -r 2>/dev/null | grep -q "is running" && break; sleep 0.2; done
