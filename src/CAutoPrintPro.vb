@@ -546,6 +546,7 @@ Error_Renamed:
                     If MsgBox("Do you want to print all UNREAD emails and attachments in this folder?", confirmRealyWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                         'Do nothing keep processing the your answer
                     Else
+                        GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AutoPrintPro; Status:Ready")
                         Exit Function
                     End If
                 End If
@@ -678,6 +679,7 @@ Error_Renamed:
                         If MsgBox("Do you want to print all emails and/or attachments in this folder with the " & processRule.SettingsSetCategoryWhenFailureToPrint & " category?", confirmRetryWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
                         Else
+                            GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AutoPrintPro; Status:Ready")
                             Exit Function
                         End If
                     End If
@@ -777,6 +779,7 @@ Error_Renamed:
                         If MsgBox("Do you want to print all selected emails in this folder?", confirmPrintWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
                         Else
+                            GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AutoPrintPro; Status:Ready")
                             Exit Function
                         End If
                     End If
@@ -873,6 +876,7 @@ Error_Renamed:
                         If MsgBox("Do you want to print all selected emails and/or attachments in this folder?", confirmPrintWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
                         Else
+                            GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AutoPrintPro; Status:Ready")
                             Exit Function
                         End If
                     End If
@@ -968,6 +972,7 @@ Error_Renamed:
                         If MsgBox("Do you want to print attachments of all selected emails in this folder?", confirmPrintWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
                         Else
+                            GlobalShared.m_engine.YSSendMessageToModule("EngineQueue", "AutoPrintPro; Status:Ready")
                             Exit Function
                         End If
                     End If
@@ -1155,6 +1160,7 @@ Error_Renamed:
                         rdoFolder = GlobalShared.m_rdoSession.GetFolderFromID(folderEntryId, folderStoreId)
                         If rdoFolder Is Nothing Then
                             WriteToLog("YSItemEvent", "Error occurred: Invalid EntryId/StoreId pair: " & folderEntryId & "/" & folderStoreId)
+                            rdoFolder = myRDOMail.Parent
                         Else
                             rdoFolder2 = rdoFolder
                             WriteToLog("YSItemEvent", "EntryId/StoreId folder: " & rdoFolder2.FolderPath)

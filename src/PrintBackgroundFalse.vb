@@ -35,7 +35,7 @@ Public Class PrintBackgroundFalse
                 WriteToLog(str1, str2)
                 strDes = "Range: " & ProcessInfo.myPrintOutRange.ToString & vbCrLf &
                     "Copies: " & ProcessInfo.settingCopies.ToString & vbCrLf &
-                    "Pages: " & ProcessInfo.settingPages.ToString & vbCrLf &
+                    "Pages: " & ProcessInfo.settingPages & vbCrLf &
                     "Collate: " & ProcessInfo.settingCollate.ToString() & vbCrLf
                 WriteToLog("PrintDOC", "Print parameters => " & vbCrLf & strDes)
                 WriteToLog("PrintDOC", "Defaulting to standard print...")
@@ -44,7 +44,7 @@ Public Class PrintBackgroundFalse
                 ProcessInfo.myWordDoc.PrintOut()
                 isGood = True
             Catch innerex As Exception
-                WriteToLog("PrintDOC", "Error Print Faild " & ex.Message)
+                WriteToLog("PrintDOC", "Error Print Faild " & innerex.Message)
             End Try
 
         End Try

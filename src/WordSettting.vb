@@ -80,7 +80,7 @@ Public Class WordSettting
 
             GC.Collect()
 
-            GetUserWordSettings = True
+            GetUserWordSettings = attempt < 10
         Catch ex As Exception
             YSUtil_MsgBox("Error occurred at line " & curpos & ".  Reason: " & ex.Message,, "AutoPrintPro.CloseWord")
             GetUserWordSettings = False

@@ -82,6 +82,7 @@ Public Class ButtonTests
             Assert.Equal({"Do you want to print all UNREAD emails and attachments in this folder?"}, host.Dialogs)
             host.NothingPrinted()
             Assert.True(mail.UnRead)
+            Assert.Equal("AutoPrintPro; Status:Ready", host.Engine.QueueMessages.Last().Substring("EngineQueue: ".Length))
         End Using
     End Sub
 End Class
