@@ -19,8 +19,17 @@ Public Class PrintPipelineTests
         Return result
     End Function
 
+    ''' <summary>A message file (EML) whose own attachment is the given PDF.</summary>
+    Private Shared Function MailWithPdf(pdf As Byte()) As String
+        Return "From: Inner <inner@example.com>" & vbCrLf & "Subject: Inner" & vbCrLf & "MIME-Version: 1.0" & vbCrLf &
+            "Content-Type: multipart/mixed; boundary=""i1""" & vbCrLf & vbCrLf & "--i1" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "inner body" & vbCrLf &
+            "--i1" & vbCrLf & "Content-Type: application/pdf; name=""inner.pdf""" & vbCrLf & "Content-Disposition: attachment; filename=""inner.pdf""" & vbCrLf &
+            "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & Convert.ToBase64String(pdf) & vbCrLf & "--i1--" & vbCrLf
+    End Function
+
     <Fact>
     Public Sub PrintMessagePrintsThePdfByTheRuleAndAnswers()
+
         Using host As New Harness()
             Dim rule = host.NewRule("PDF & more")
             rule.OptionsPDFPageFrom = 2
@@ -42,8 +51,12 @@ Public Class PrintPipelineTests
     <Fact>
     Public Sub PdfAndImageAttachmentsPrintThroughTheHelper()
         Using host As New Harness()
-            host.SaveRules(AttachmentsRule(host))
-            Dim pdf As Byte() = File.ReadAllBytes(host.MakePdf("a.pdf", 1))
+            Dim rule = AttachmentsRule(host)
+            rule.OptionsImagePagePositionVertical = 2
+            rule.OptionsImagePageScaling = 1
+            host.SaveRules(rule)
+            Dim pdfFile As String = host.MakePdf("a.pdf", 1)
+            Dim pdf As Byte() = File.ReadAllBytes(pdfFile)
             Dim png As Byte() = Harness.MakePng()
             Dim mail = host.AddMail("Scans", attachments:=Files("scan.pdf", pdf, "photo.png", png))
             host.Start()
@@ -53,7 +66,11 @@ Public Class PrintPipelineTests
             Dim jobs = host.Jobs(2)
             Assert.Equal(pdf, jobs(0).Document)
             Assert.Equal(png, jobs(1).Document)
+            Assert.Equal("2", host.Setting("ImagePagePositionVertical"))
+            Assert.Equal("1", host.Setting("ImagePageScaling"))
+            Assert.True(AutoPrintProShared.Files.WaitForFile(pdfFile, "AutoPrintPro", "Auto Print Pro"))
         End Using
+
     End Sub
 
     <Fact>
@@ -63,14 +80,18 @@ Public Class PrintPipelineTests
             Dim pdf As Byte() = File.ReadAllBytes(host.MakePdf("a.pdf", 1))
             Dim png As Byte() = Harness.MakePng()
             Dim inner As Byte() = Harness.MakeZip(Files("photo.png", png))
-            Dim mail = host.AddMail("Zipped", attachments:=Files("bundle.zip", Harness.MakeZip(Files("scan.pdf", pdf, "inner.zip", inner))))
+            Dim mail = host.AddMail("Zipped", attachments:=Files("bundle.zip", Harness.MakeZip(Files("scan.pdf", pdf, "inner.zip", inner,
+                "notes.log", Harness.Bytes("log lines"), "forwarded.eml", Harness.Bytes(MailWithPdf(pdf))))))
             host.Start()
 
             host.NewItemEvent(mail)
 
-            Dim jobs = host.Jobs(2)
+            Dim jobs = host.Jobs(4)
             Assert.Equal(pdf, jobs(0).Document)
             Assert.Equal(png, jobs(1).Document)
+            Assert.Equal("log lines", jobs(2).Text)
+            Assert.Equal(pdf, jobs(3).Document)
+
         End Using
     End Sub
 
@@ -112,7 +133,9 @@ Public Class PrintPipelineTests
             rule.OptionsEmailPageFrom = 1
             rule.OptionsEmailPageTo = 2
             rule.OptionsEmailPageTypes = 1
+            rule.SettingsSetCategoryWhenSuccessfullyPrinted = "Printed"
             host.SaveRules(rule)
+
             Dim mail = host.AddMail("Long letter", String.Join(vbCrLf & vbCrLf, Enumerable.Range(1, 150).Select(Function(n) "Paragraph " & n)))
             host.Start()
 
@@ -127,6 +150,8 @@ Public Class PrintPipelineTests
             Assert.Equal("1-2", job.Attribute("page-ranges"))
             Assert.Equal("odd", job.Attribute("page-set"))
             Assert.Equal("2", job.Attribute("copies"))
+            Assert.Equal("Printed", mail.Categories)
+
         End Using
     End Sub
 
@@ -178,11 +203,8 @@ Public Class PrintPipelineTests
         Using host As New Harness()
             host.SaveRules(AttachmentsRule(host))
             Dim pdf As Byte() = File.ReadAllBytes(host.MakePdf("a.pdf", 1))
-            Dim inner As String = "From: Inner <inner@example.com>" & vbCrLf & "Subject: Inner" & vbCrLf & "MIME-Version: 1.0" & vbCrLf &
-                "Content-Type: multipart/mixed; boundary=""i1""" & vbCrLf & vbCrLf & "--i1" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "inner body" & vbCrLf &
-                "--i1" & vbCrLf & "Content-Type: application/pdf; name=""inner.pdf""" & vbCrLf & "Content-Disposition: attachment; filename=""inner.pdf""" & vbCrLf &
-                "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf & Convert.ToBase64String(pdf) & vbCrLf & "--i1--" & vbCrLf
-            Dim mail = host.AddMail("Forwarded", attachments:=Files("forwarded.eml", Harness.Bytes(inner)))
+            Dim mail = host.AddMail("Forwarded", attachments:=Files("forwarded.eml", Harness.Bytes(MailWithPdf(pdf))))
+
             host.Start()
 
             host.NewItemEvent(mail)

@@ -18,6 +18,13 @@ Public Class PrinterSettingsTests
             Assert.Equal(3, printer.Copies)
             Assert.True(printer.Collate)
             Assert.Equal(Harness.Printer, printer.PrinterName)
+
+            ' An unreadable file gives the defaults and is not left open.
+            Dim saved As String = ElnetoShared.YSUtil_GetAppDataFolder(False) & "PageSettings - " & Harness.Printer & ".xml"
+            IO.File.WriteAllText(saved, "<PageSettings>")
+            Assert.NotNull(settings.FetchPageSettings(Harness.Printer))
+            IO.File.Open(saved, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
+
         End Using
     End Sub
 
@@ -34,6 +41,22 @@ Public Class PrinterSettingsTests
             Assert.Equal(Harness.Printer, settings.PrinterSetup(Harness.Printer))
             Assert.Equal(Harness.Printer, settings.FetchPrinterSettings(Harness.Printer).PrinterName)
             Assert.True(IO.File.Exists(saved))
+
+            ' A printer that is not the default keeps settings aimed at itself. Listing the printers makes
+            ' Mono read the queues again.
+
+            Harness.Run("lpadmin", "-p FrontDesk -v cups-pdf:/ -E")
+            Try
+                Assert.Contains("FrontDesk", Drawing.Printing.PrinterSettings.InstalledPrinters.Cast(Of String)())
+                Assert.True(settings.PageSetup("FrontDesk"))
+                Assert.Equal("FrontDesk", settings.FetchPrinterSettings("FrontDesk").PrinterName)
+            Finally
+                Harness.Run("lpadmin", "-x FrontDesk")
+                Assert.DoesNotContain("FrontDesk", Drawing.Printing.PrinterSettings.InstalledPrinters.Cast(Of String)())
+            End Try
+
         End Using
+
     End Sub
 End Class
+

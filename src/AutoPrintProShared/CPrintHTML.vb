@@ -106,9 +106,10 @@ Public Class CPrintHTML
 
                 ln = 20
 
-                ' Background:=True lets PrintOut return while Word is still spooling the job.
-                wordDoc.PrintOut(Background:=True, Range:=printOut, Copies:=nCopies, Pages:=strPageRangeCsv,
-                     Collate:=bCollate, ManualDuplexPrint:=duplex)
+                ' Background:=False makes PrintOut return only once Word has spooled the job, so the
+                ' document can be closed and Word quit right after it.
+                wordDoc.PrintOut(Background:=False, Range:=printOut, Copies:=nCopies, Pages:=strPageRangeCsv,
+                     Collate:=bCollate, ManualDuplexPrint:=False)
 
                 ln = 22
                 ' From here on, a later failure still returns True, because the print call has
@@ -132,6 +133,8 @@ Public Class CPrintHTML
         Return pump
 Err_Handler:
         YSUtil_MsgBox("Error occurred at line & " & CStr(ln) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrintPro.PrintHTMLW")
+        If Not wordDoc Is Nothing Then wordDoc.Close(SaveChanges:=False, OriginalFormat:=Missing.Value, RouteDocument:=Missing.Value)
+        If Not wordapp Is Nothing Then wordapp.Quit(SaveChanges:=False, OriginalFormat:=Missing.Value, RouteDocument:=Missing.Value) : YSUtil_DestroyComObject(wordapp)
         Return pump
 
     End Function

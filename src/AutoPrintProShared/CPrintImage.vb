@@ -160,6 +160,7 @@ Public Class CPrintImage
 ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrintPro.CPrintImage.PrintImage")
         YSUtil_MsgBox("More Information => FileName: " & imagePathName & "; Printer: " & rule.SettingsPrinterName, MsgBoxResult.Ok, "AutoPrintPro.CPrintImage.PrintImage")
+        If Not objDocumentPrinter Is Nothing Then objDocumentPrinter.Dispose()
     End Function
 
 End Class

@@ -941,7 +941,7 @@ L0:
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "SettingsPrinterName", ProcessInfo.Rule.SettingsPrinterName)
 
         WriteToLog("PrintItem", "Preparing PDF at " & myPrintFileName)
-        Files.WaitForFile(myPrintFileName, "AutoPrintPro", "Auto Print Pro")
+        Files.WaitForFile(ProcessInfo.PrintFileName, "AutoPrintPro", "Auto Print Pro")
 
         Dim winaction As String
         Dim helperExePath As String
@@ -1009,7 +1009,7 @@ L0:
             w = Nothing
 
             WriteToLog("Retry PrintItem", "Preparing PDF at " & myPrintFileName)
-            Files.WaitForFile(myPrintFileName, "AutoPrintPro", "Auto Print Pro")
+            Files.WaitForFile(ProcessInfo.PrintFileName, "AutoPrintPro", "Auto Print Pro")
 
             winaction = "Open"
             helperExePath = """" & My.Application.Info.DirectoryPath & "\" & printhelperName & ".exe " & """"
@@ -1202,7 +1202,9 @@ L0:
 
         errDescription = myErr.Description
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred at line " & debugSection & ".  Reason: " & errDescription, MsgBoxResult.Ok, "AutoPrintPro.PrintDOC")
+        If m_myWordApp IsNot Nothing Then CloseWord()
     End Function
+
 
     Private Function OpenWord() As Boolean
         Dim mydebug As Integer
@@ -1688,7 +1690,7 @@ L0:
                     WriteToLog("PrintXLS", "Printing first worksheet to " & myPrinterName)
                 End If
                 debugSection = 10
-                myExcelWorksheets.PrintOutEx(myFromTo, myToTo, myPrinterCopies, , myPrinterName, Temp, myPrinterCollate, Temp)
+                myExcelWorksheets.Item(myFromTo).PrintOutEx(, , myPrinterCopies, , myPrinterName, Temp, myPrinterCollate, Temp)
                 ElnetoShared.CYSUtil.YSUtil_DestroyComObject(myExcelWorksheets)
                 myExcelWorksheets = Nothing
             End If
@@ -1884,9 +1886,9 @@ L0:
         w.WriteLine("<PrinterName>" & ProcessInfo.Rule.SettingsPrinterName & "</PrinterName>")
         w.WriteLine("<PDF_DPI>" & "300" & "</PDF_DPI>")
         w.WriteLine("<Password></Password>")
-        strPath = strPath.Replace("&", "&amp;")  ' if theres a naked & char, it blows up the XML parser on input of it at print time
-        WriteToLog("PrintItem", "New strPath: " & strPath)
-        w.WriteLine("<FileToPrint>" & "CDATA[" & strPath & "]" & "</FileToPrint>")
+        Dim xmlPath As String = strPath.Replace("&", "&amp;")  ' if theres a naked & char, it blows up the XML parser on input of it at print time
+        WriteToLog("PrintItem", "New strPath: " & xmlPath)
+        w.WriteLine("<FileToPrint>" & "CDATA[" & xmlPath & "]" & "</FileToPrint>")
 
         w.WriteLine("</PrinterRequest>")
 
@@ -1912,7 +1914,7 @@ L0:
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImageOffsetHardMarginsWanted", ProcessInfo.Rule.OptionsImageOffsetHardMarginsWanted)
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImagePagePositionHorizontal", ProcessInfo.Rule.OptionsImagePagePositionHorizontal)
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImagePagePositionVertical", ProcessInfo.Rule.OptionsImagePagePositionVertical)
-        SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImagePagePositionVertical", ProcessInfo.Rule.OptionsImagePageScaling)
+        SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImagePageScaling", ProcessInfo.Rule.OptionsImagePageScaling)
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImagePageTypes", ProcessInfo.Rule.OptionsImagePageTypes)
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImagePageFrom", ProcessInfo.Rule.OptionsImagePageFrom)
         SaveSetting(ElnetoShared.CYSUtil.YSUtil_GetAppTitle(), "AutoPrintPro", "ImagePageTo", ProcessInfo.Rule.OptionsImagePageTo)
@@ -2092,8 +2094,8 @@ L0:
                     newAtt.Import(destFileName, 1025) 'rdoImportTNEF
                 End If
 
-                ProcessInfo.AttachmentEmail = newAtt
-                PrintZip = PrintItemAttachment(newAtt, ProcessInfo.PrintEverything)
+                ProcessInfo.AttachmentEmail = ProcessInfo.RdoSession.GetRDOObjectFromOutlookObject(newOlMail)
+                PrintZip = PrintItemAttachment(ProcessInfo.AttachmentEmail, ProcessInfo.PrintEverything)
 
                 If PrintZip = True Then
                     WriteToLog("CheckEmailFilters", "Successfully submitted " & destFileName & " print job")
@@ -2115,7 +2117,7 @@ L0:
 
                 SHELL_EXECUTE_ERROR = SafeNativeMethods.ShellExecute(SHELL_EXECUTE_ERROR, WindowActionVerb, destFileName, FilePath, myFlags, 0)
                 Dim printattachment As Boolean = True
-                SHELL_EXECUTE_ERROR = ProcessStartPrint(destFileName, printattachment)
+                SHELL_EXECUTE_ERROR = SHELL_EXECUTE_ERROR > 32 OrElse ProcessStartPrint(destFileName, printattachment)
 
                 If SHELL_EXECUTE_ERROR = True Then
                     PrintZip = True
@@ -2244,7 +2246,7 @@ L0:
 
                 debugSection = 125
                 Dim MailboxOwnerName As String
-                MailboxOwnerName = FetchMailboxOwnerName(myRDOEmail)
+                MailboxOwnerName = If(ProcessInfo.Rule.OptionsMailboxOwnerNameWanted, FetchMailboxOwnerName(myRDOEmail), String.Empty)
 
                 debugSection = 126
                 Dim removeHeaders As Boolean = True

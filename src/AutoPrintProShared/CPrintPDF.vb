@@ -61,7 +61,7 @@ Public Class CPrintPDF
         End If
 
         ' If loading finishes without raising an error but PDFLoaded is False, nothing is printed.
-        ' The printer is still disposed and True is returned.
+        ' The printer is still disposed and False is returned.
         If m_pdfPrinter.PDFLoaded Then
             WriteToLog("PrintPDF", "Successfully loaded " & pdfPathName)
 
@@ -103,10 +103,10 @@ Public Class CPrintPDF
 
             ' We don't like the hard margins, so let's drop them.
             ' *****  Setting these to zero margins only impacts the object here, not the hard, physical settings  *****
-            ' When hard margins are wanted, the margins of the fetched printer page settings are used.
-            If rule.OptionsPDFOffsetHardMarginsWanted = True Then
-                ' This branch needs printerPageSettings to be non-Nothing. Margins are in
-                ' hundredths of an inch, so 25 is a quarter inch.
+            ' When hard margins are wanted, the margins of the fetched printer page settings are used;
+            ' with no page settings fetched the margins are dropped as well.
+            If rule.OptionsPDFOffsetHardMarginsWanted = True And Not printerPageSettings Is Nothing Then
+                ' Margins are in hundredths of an inch, so 25 is a quarter inch.
                 pageMargins.Left = printerPageSettings.Margins.Left
                 pageMargins.Right = printerPageSettings.Margins.Right
                 pageMargins.Top = printerPageSettings.Margins.Top
@@ -155,17 +155,19 @@ Public Class CPrintPDF
             m_pdfPrinter.CloseDocument(True)
             WriteToLog("PrintPDF", "Completed print job")
 
+            PrintPDF = True
         End If
 
         m_pdfPrinter.Dispose()
         m_pdfPrinter = Nothing
 
-        PrintPDF = True
         Exit Function
 
 ErrorHandler:
-        ' Errors trapped in the body show one message box and return False.
+        ' Errors trapped in the body show one message box, dispose of the printer and return False.
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, "AutoPrintPro.CPrintPDF.PrintPDF")
+        If Not m_pdfPrinter Is Nothing Then m_pdfPrinter.Dispose()
+        m_pdfPrinter = Nothing
         PrintPDF = False
     End Function
 

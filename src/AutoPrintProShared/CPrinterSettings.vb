@@ -66,6 +66,7 @@ L0:
 
         ' The number shown is the stage value (2, 4, 6 or 8), not a source line.
         YSUtil_MsgBox("Error occurred at line " & mintStage & ".  Reason: " & Err.Description, MsgBoxResult.Ok, mcstrMethodName)
+        If objWriter IsNot Nothing Then objWriter.Close()
         ' The variable is cleared before deserializing, so it is Nothing here when the read
         ' failed.
         If myPageSettingsX Is Nothing Then myPageSettingsX = New PageSettings
@@ -159,20 +160,20 @@ L0:
 118:            myPageSettings = ReadMyPageSettings(myXmlFileName)
 120:            If myPageSettings Is Nothing Then
 122:                myPageSettings = New PageSettings
-124:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-126:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-128:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-130:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
 132:                myPageSettings = myPageSettings.PrinterSettings.DefaultPageSettings
+124:                myPageSettings.Margins.Top = 50
+126:                myPageSettings.Margins.Left = 50
+128:                myPageSettings.Margins.Right = 50
+130:                myPageSettings.Margins.Bottom = 50
                 End If
             End If
         Else
 134:        myPageSettings = New PageSettings
-136:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-138:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-140:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-142:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
 144:        myPageSettings = myPageSettings.PrinterSettings.DefaultPageSettings
+136:        myPageSettings.Margins.Top = 50
+138:        myPageSettings.Margins.Left = 50
+140:        myPageSettings.Margins.Right = 50
+142:        myPageSettings.Margins.Bottom = 50
         End If
 
 146:    mintStage = 4
@@ -185,6 +186,7 @@ L0:
 
 158:        myPageSettings.PrinterSettings = printerSettings
     End If
+        printerSettings.PrinterName = printerName
 
 160:    mintStage = 6
 
@@ -273,20 +275,20 @@ L0:
 116:            myPageSettings = ReadMyPageSettings(myXmlFileName)
 118:            If myPageSettings Is Nothing Then
 120:                myPageSettings = New PageSettings
-122:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-124:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-126:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-128:                myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
 130:                myPageSettings = myPageSettings.PrinterSettings.DefaultPageSettings
+122:                myPageSettings.Margins.Top = 50
+124:                myPageSettings.Margins.Left = 50
+126:                myPageSettings.Margins.Right = 50
+128:                myPageSettings.Margins.Bottom = 50
                 End If
             End If
         Else
 132:        myPageSettings = New PageSettings
-134:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-136:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-138:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-140:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
 142:        myPageSettings = myPageSettings.PrinterSettings.DefaultPageSettings
+134:        myPageSettings.Margins.Top = 50
+136:        myPageSettings.Margins.Left = 50
+138:        myPageSettings.Margins.Right = 50
+140:        myPageSettings.Margins.Bottom = 50
         End If
 
 
@@ -387,11 +389,11 @@ L0:
 
 108:    If My.Computer.FileSystem.FileExists(myXmlFileName) = False Then
 110:        myPageSettings = New PageSettings
-112:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Top = 50
-114:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Left = 50
-116:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Right = 50
-118:        myPageSettings.PrinterSettings.DefaultPageSettings.Margins.Bottom = 50
 120:        myPageSettings = myPageSettings.PrinterSettings.DefaultPageSettings
+112:        myPageSettings.Margins.Top = 50
+114:        myPageSettings.Margins.Left = 50
+116:        myPageSettings.Margins.Right = 50
+118:        myPageSettings.Margins.Bottom = 50
 
 122:        intStage = 6
 
@@ -460,6 +462,7 @@ L0:
         Dim strError As String = "Error occurred.  Reason: " & Err.Description
 108:    YSUtil_MsgBox(strError, MsgBoxResult.Ok, mcstrMethodName)
 110:    Err.Clear()
+        If objReader Is Nothing Then Return Nothing
         objReader.Close()
         objReader.Dispose()
         objReader = Nothing

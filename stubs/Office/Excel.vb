@@ -1,5 +1,5 @@
 ' Stand-in for Microsoft.Office.Interop.Excel (the Excel host program): an application that opens
-' workbooks as their sheet names (CSV: its text) and prints them with lp.
+' workbooks as their sheet names (CSV: its text) and prints them with lp, a sheet to a page.
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Runtime.InteropServices
@@ -119,7 +119,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
-    ''' <summary>The sheets of a workbook.</summary>
+    ''' <summary>The sheets of a workbook. Each sheet prints as a page of its own.</summary>
     Public Class Sheets
         Private ReadOnly m_bookName As String
         Private ReadOnly m_names As List(Of String)
@@ -137,30 +137,55 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        ''' <summary>The sheet at a 1-based index.</summary>
+        Default Public ReadOnly Property Item(Index As Object) As Worksheet
+            Get
+                If CInt(Index) < 1 OrElse CInt(Index) > m_names.Count Then Throw New COMException("Invalid index.")
+                Return New Worksheet(Me, CInt(Index))
+            End Get
+        End Property
+
         ''' <summary>
-        ''' Prints sheets From..To (1-based; all sheets when omitted) as one lp job on ActivePrinter
-        ''' (the default printer when omitted), with Copies and Collate: a CSV prints its text, any
-        ''' other workbook its file name and the names of those sheets, one per line. The job title is
-        ''' the workbook's file name.
+        ''' Prints the sheets as one lp job on ActivePrinter (the default printer when omitted), with
+        ''' Copies and Collate. From and To are pages of that print (all pages when omitted). The job
+        ''' title is the workbook's file name.
         ''' </summary>
         Public Sub PrintOutEx(Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional Copies As Object = Nothing,
                               Optional Preview As Object = Nothing, Optional ActivePrinter As Object = Nothing, Optional PrintToFile As Object = Nothing,
                               Optional Collate As Object = Nothing, Optional PrToFileName As Object = Nothing, Optional IgnorePrintAreas As Object = Nothing)
-            Dim first As Integer = If(IsGiven(From), CInt(From), 1)
-            Dim last As Integer = If(IsGiven([To]), CInt([To]), m_names.Count)
-            If first < 1 OrElse last > m_names.Count OrElse first > last Then
-                Throw New COMException("PrintOutEx method of Sheets class failed: no sheets " & first & " to " & last & ".")
-            End If
-            Dim text As String
-            If m_csvText IsNot Nothing Then
-                text = m_csvText
-            Else
-                text = m_bookName & vbLf & String.Join(vbLf, m_names.GetRange(first - 1, last - first + 1)) & vbLf
-            End If
+            Print(String.Join(vbFormFeed, Enumerable.Range(1, m_names.Count).Select(AddressOf PageOf)), From, [To], Copies, ActivePrinter, Collate)
+        End Sub
+
+        ''' <summary>A sheet's page: a CSV's text, or the workbook's file name and the sheet's name.</summary>
+        Friend Function PageOf(index As Integer) As String
+            If m_csvText IsNot Nothing Then Return m_csvText
+            Return m_bookName & vbLf & m_names(index - 1) & vbLf
+        End Function
+
+        Friend Sub Print(text As String, From As Object, [To] As Object, Copies As Object, ActivePrinter As Object, Collate As Object)
             Dim options As New List(Of String)
             If IsGiven(Copies) Then options.AddRange({"-n", CStr(CInt(Copies))})
+            If IsGiven(From) Then options.AddRange({"-P", CInt(From) & "-" & If(IsGiven([To]), CStr(CInt([To])), "")})
             If IsGiven(Collate) Then options.AddRange({"-o", "collate=" & If(CBool(Collate), "true", "false")})
             PrintText(text, If(IsGiven(ActivePrinter), CStr(ActivePrinter), ""), m_bookName, options)
+        End Sub
+    End Class
+
+    ''' <summary>One sheet of a workbook.</summary>
+    Public Class Worksheet
+        Private ReadOnly m_sheets As Sheets
+        Private ReadOnly m_index As Integer
+
+        Friend Sub New(sheets As Sheets, index As Integer)
+            m_sheets = sheets
+            m_index = index
+        End Sub
+
+        ''' <summary>Prints this sheet alone; From and To are pages of it.</summary>
+        Public Sub PrintOutEx(Optional From As Object = Nothing, Optional [To] As Object = Nothing, Optional Copies As Object = Nothing,
+                              Optional Preview As Object = Nothing, Optional ActivePrinter As Object = Nothing, Optional PrintToFile As Object = Nothing,
+                              Optional Collate As Object = Nothing, Optional PrToFileName As Object = Nothing, Optional IgnorePrintAreas As Object = Nothing)
+            m_sheets.Print(m_sheets.PageOf(m_index), From, [To], Copies, ActivePrinter, Collate)
         End Sub
     End Class
 End Namespace

@@ -381,13 +381,7 @@ Namespace Redemption
     ''' <summary>Redemption's safe wrapper around an Outlook item; Item joins it to the item's message.</summary>
     <ProgId("SSOutlook.SSSafeMailItem")>
     Public Class SafeMailItem
-        Inherits RDOMail
-
         Private m_item As Object
-
-        Public Sub New()
-            MyBase.New(New MessageData(Nothing))
-        End Sub
 
         Public Property Item As Object
             Get
@@ -396,9 +390,15 @@ Namespace Redemption
             Set(value As Object)
                 If Not TypeOf value Is MailItem Then Throw New ArgumentException("Item must be an Outlook mail item.")
                 m_item = value
-                Data = DirectCast(value, MailItem).Data
             End Set
         End Property
+
+        ''' <summary>Replaces the item's content with a message file, as RDOMail.Import does.</summary>
+        Public Sub Import(Path As String, Type As Integer)
+            Dim message As MessageData = DirectCast(m_item, MailItem).Data
+            MessageFiles.Import(message, Path, Type)
+            message.Stored.Saved = False
+        End Sub
     End Class
 
     Public Class RDORecipients
