@@ -3,6 +3,9 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 
 ''' <summary>New mail in a watched folder (YSItemEvent): rules by folder and conditions, and what follows a print.</summary>
 Public Class NewMailTests
+    Private Const WordOptionsKey As String = "Software\Microsoft\Office\16.0\Word\Options"
+
+
     <Fact>
     Public Sub MatchingMailIsPrintedOnceMarkedAndMoved()
         Using host As New Harness()
@@ -38,7 +41,38 @@ Public Class NewMailTests
     End Sub
 
     <Fact>
+    Public Sub MailThatFailsToPrintKeepsTheFailureCategoryAndStaysUnread()
+        Using host As New Harness()
+            Dim rule = host.NewRule("Attachments")
+            rule.WhatToPrintAttachmentsWanted = True
+            rule.WhatToPrintAttachmentsFilter = "*.*"
+            rule.SettingsSetCategoryWhenFailureToPrint = "Failed"
+            host.SaveRules(rule)
+            Dim mail = host.AddMail("Broken", attachments:=New Dictionary(Of String, Byte()) From {{"broken.docx", Harness.Bytes("not a document")}})
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(WordOptionsKey, False)
+            AutoPrintProShared.GlobalShared.m_WordSetting = Nothing
+            host.Start()
+            Dim deadline As Date = Now.AddSeconds(10)
+            While Not AutoPrintProShared.GlobalShared.m_WordSetting.wordAppOptionsCheckSpellingAsYouType AndAlso Now < deadline
+                Threading.Thread.Sleep(100)
+            End While
+
+
+            host.NewItemEvent(mail)
+
+            host.NothingPrinted()
+            Assert.Equal("Failed", mail.Categories)
+            Assert.True(mail.UnRead)
+            Assert.True(mail.Saved)
+            ' Word was started for the document: it is closed and the user's options are put back.
+            Assert.Equal(1, Microsoft.Win32.Registry.CurrentUser.OpenSubKey(WordOptionsKey).GetValue("CheckSpellingAsYouType"))
+
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConditionsChooseTheMailToPrint()
+
         Using host As New Harness()
             Dim bySubject = host.NewRule("Subject")
             bySubject.ConditionTypeAllWanted = False
@@ -69,6 +103,21 @@ Public Class NewMailTests
             Assert.Contains("third", texts(1))
             Assert.True(neither.UnRead)
             Assert.Equal("", neither.Categories)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFolderIdThatCannotBeOpenedFallsBackToTheMailsFolder()
+        Using host As New Harness()
+            Dim rule = host.NewRule("All")
+            rule.WhatToPrintEmailWanted = True
+            host.SaveRules(rule)
+            Dim mail = host.AddMail("Lost folder", "still printed")
+            host.Start()
+
+            host.TheModule.YSItemEvent(ElnetoInterfaceEngine.EventSelectors.EventSelectorType.itemEvent_New, mail, False, "00000000DEAD", host.Inbox.StoreID)
+
+            Assert.Contains("still printed", host.Jobs(1)(0).Text)
         End Using
     End Sub
 

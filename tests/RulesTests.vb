@@ -52,17 +52,57 @@ Public Class RulesTests
 
             Assert.Equal(host.Inbox.EntryID, loaded.Item(0).MonitoredFolderList.Item(0).EntryId)
             Assert.Contains("entryId=""" & host.Inbox.EntryID & """", File.ReadAllText(host.Setting("FileSettingsLocation")))
+
+            ' A backup is repaired in place, once, and the rules file is left alone.
+            Dim backup As String = host.Work & "backup.xml"
+            File.WriteAllText(backup, File.ReadAllText(host.Setting("FileSettingsLocation")).Replace(host.Inbox.EntryID, "00000000STALE"))
+            File.WriteAllText(host.Setting("FileSettingsLocation"), "kept")
+            GlobalShared.m_CheckFolderList = True
+            Dim fromBackup As New CRules()
+            Assert.True(fromBackup.Load(backup))
+            Assert.Contains("entryId=""" & host.Inbox.EntryID & """", File.ReadAllText(backup))
+            File.WriteAllText(backup, "<AutoPrintRules/>")
+            Assert.True(fromBackup.Load(backup))
+            Assert.Equal("<AutoPrintRules/>", File.ReadAllText(backup))
+            Assert.Equal("kept", File.ReadAllText(host.Setting("FileSettingsLocation")))
+
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FailuresLeaveTheRulesFileAsItWasAndLogNoPasswords()
+        Using host As New Harness()
+            Dim rulesFile As String = host.Setting("FileSettingsLocation")
+            File.WriteAllText(rulesFile, "<AutoPrintRules><Rule><OptionsPDFPassword>s3cret-word</OptionsPDFPassword><OptionsPDFPageFrom>two</OptionsPDFPageFrom></Rule></AutoPrintRules>")
+            Dim log As String = ElnetoShared.YSUtil_GetAppDataFolder(False) & "Log.txt"
+            Dim logBefore As Long = If(File.Exists(log), New FileInfo(log).Length, 0)
+
+            Assert.False(New CRules().Load(""))
+            Dim logged As String = File.ReadAllText(log).Substring(CInt(logBefore))
+            Assert.Contains("<OptionsPDFPassword>********</OptionsPDFPassword><OptionsPDFPageFrom>two", logged)
+            Assert.DoesNotContain("s3cret-word", logged)
+
+            Dim broken = host.NewRule("No folders")
+            broken.MonitoredFolderList = Nothing
+            Dim rules As New CRules()
+            rules.Add(host.NewRule("Good"))
+            rules.Add(broken)
+            Assert.False(rules.Save(""))
+            Assert.Contains("s3cret-word", File.ReadAllText(rulesFile))
         End Using
     End Sub
 
     <Fact>
     Public Sub RulesAreFoundRemovedAndCopiedByTheirIds()
+
         Using host As New Harness()
             Dim rules As New CRules()
             Dim first = host.NewRule("First")
             first.RuleId = 7
             first.OptionsPDFPageFrom = 4
             first.DateLastUsed = New Date(2020, 1, 2)
+            first.OptionsAlwaysUseTheDefaultPrinterWanted = True
+
             Dim second = host.NewRule("Second")
             second.RuleId = 7
             rules.Add(first)
@@ -79,6 +119,8 @@ Public Class RulesTests
             Assert.Equal(9, copy.RuleId)
             Assert.Equal(Date.MinValue, copy.DateLastUsed)
             Assert.Equal(4, copy.OptionsPDFPageFrom)
+            Assert.True(copy.OptionsAlwaysUseTheDefaultPrinterWanted)
+
             Assert.Equal(first.MonitoredFolderList.Item(0).EntryId, copy.MonitoredFolderList.Item(0).EntryId)
             Assert.NotSame(first.MonitoredFolderList.Item(0), copy.MonitoredFolderList.Item(0))
         End Using

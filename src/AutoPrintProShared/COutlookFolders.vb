@@ -81,7 +81,6 @@ Public Class COutlookFolder
             ' The id is tried alone first, and with the store id only if that returned nothing.
             olFldr = olNs.GetFolderFromID(Me.EntryId, System.Reflection.Missing.Value)
             If olFldr Is Nothing Then olFldr = olNs.GetFolderFromID(Me.EntryId, Me.StoreId)
-            Err.Clear()
 
             If olFldr Is Nothing Then
                 YSUtil_MsgBox("Error occurred fetching folder " & m_fullPathName & ".  Reason: " & Err.Description, vbOKOnly, "AutoPrintPro.COutlookFolder.FetchOutlookFolder")
@@ -93,6 +92,7 @@ Public Class COutlookFolder
                 m_entryId = olFldr.EntryID
                 m_storeId = olFldr.StoreID
             End If
+            Err.Clear()
         End If
 
         FetchOutlookFolder = olFldr

@@ -910,6 +910,8 @@ houston:
         givenRule.OptionsImagePagePositionVertical = m_optionsImagePagePositionVertical
         givenRule.OptionsImagePageScaling = m_optionsImagePageScaling
 
+        givenRule.OptionsAlwaysUseTheDefaultPrinterWanted = m_optionsAlwaysUseTheDefaultPrinterWanted
+
         Return True
 houston:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrintPro.CRule.CopyRuleTo")
@@ -1309,9 +1311,9 @@ houston:
             lLineCount = 10
             lMarkEmailCategoryValue = m_settingsSetCategoryWhenSuccessfullyPrinted
             WriteToLog("Print", "MarkEmailCategoryValue: " & lMarkEmailCategoryValue)
-            ' "(none)" means leave the categories alone. Any other value is appended after a
-            ' semicolon, or set on its own when the email has no categories.
-            If lMarkEmailCategoryValue <> "(none)" Then
+            ' "(none)" or an empty value means leave the categories alone. Any other value is appended
+            ' after a semicolon, or set on its own when the email has no categories.
+            If lMarkEmailCategoryValue <> "(none)" And lMarkEmailCategoryValue <> "" Then
                 ' In VB a Nothing string compares equal to "", so an email without categories
                 ' takes this branch.
                 If myRDOEmail.Categories = "" Then
@@ -1376,6 +1378,7 @@ houston:
                         Else
                             myRDOEmail.Categories = lMarkEmailCategoryValue
                         End If
+                        myRDOEmail.Save()
                     End If
                 End If
                 lLineCount = 22

@@ -213,7 +213,8 @@ Catch_Exception:
                 ' overwrites it.
                 If m_SaveRules = True Then
 
-                    Save()
+                    Save(backupFullPathName)
+                    m_SaveRules = False
 
                 End If
 
@@ -247,6 +248,7 @@ Catch_Exception:
         ' The XML is built before the path is known. A backup path gets the same content as the
         ' main file.
         Dim xmlString As String = ToXML()
+        If xmlString = "" Then Return False
         Dim textWriter As StreamWriter
         Dim fileName As String
         Dim defaultRulesLocation As String
@@ -304,8 +306,10 @@ Catch_Exception:
         For i = 0 To m_rules.Count - 1
             rule = CType(m_rules(i), CRule)
             ' Each rule writes its own element. The reader treats every child of the root as one
-            ' rule.
-            theGuts &= rule.AsXML()
+            ' rule. A rule that could not be written makes the whole result empty, so Save keeps the file.
+            Dim ruleXML As String = rule.AsXML()
+            If ruleXML = "" Then Return ""
+            theGuts &= ruleXML
             rule = Nothing
         Next
         endXML = "</AutoPrintRules>"
@@ -608,7 +612,7 @@ Catch_Exception:
         ' On any error the function returns False, and the rules read before the failure remain in
         ' the list.
         Call YSUtil_MsgBox("Error occurred at line " & line & ".  Reason: " & Err.Description, vbOKOnly, "AutoPrintPro.ReadSettingsFromXML")
-        Call YSUtil_MsgBox("XML Contents:" & theXMLString, , "AutoPrintPro.ReadSettingsFromXML")
+        Call YSUtil_MsgBox("XML Contents:" & Text.RegularExpressions.Regex.Replace(theXMLString, "(<\w*Password>)[^<]*", "$1********"), , "AutoPrintPro.ReadSettingsFromXML")
 
     End Function
 

@@ -109,6 +109,7 @@ Err_Handler:
 					Exit Do
 				End If
 			Loop
+			blnWorked = lngElapsed <= seconds
 			WriteToLog(section, "WaitForFile", "Leaving elapsed time = " & lngElapsed.ToString)
 
 			Return blnWorked

@@ -69,9 +69,9 @@ Namespace AutoPrintProShared
 		''' </summary>
 		Function XMLDecode(ByVal expression As String) As String
 			Dim stringWork As String = expression
-			stringWork = stringWork.Replace("&amp;", "&")
 			stringWork = stringWork.Replace("&lt;", "<")
 			stringWork = stringWork.Replace("&gt;", ">")
+			stringWork = stringWork.Replace("&amp;", "&")
 			Return stringWork
 		End Function
 		''' <summary>
