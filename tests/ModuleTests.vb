@@ -13,7 +13,6 @@ Public Class ModuleTests
         Using user = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\16.0\Word\Options")
             user.SetValue("CheckSpellingAsYouType", 1, RegistryValueKind.DWord)
             user.SetValue("CheckGrammarAsYouType", 0, RegistryValueKind.DWord)
-
         End Using
         GlobalShared.m_WordSetting = Nothing
         Try

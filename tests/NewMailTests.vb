@@ -5,7 +5,6 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 Public Class NewMailTests
     Private Const WordOptionsKey As String = "Software\Microsoft\Office\16.0\Word\Options"
 
-
     <Fact>
     Public Sub MatchingMailIsPrintedOnceMarkedAndMoved()
         Using host As New Harness()
@@ -57,7 +56,6 @@ Public Class NewMailTests
                 Threading.Thread.Sleep(100)
             End While
 
-
             host.NewItemEvent(mail)
 
             host.NothingPrinted()
@@ -66,13 +64,11 @@ Public Class NewMailTests
             Assert.True(mail.Saved)
             ' Word was started for the document: it is closed and the user's options are put back.
             Assert.Equal(1, Microsoft.Win32.Registry.CurrentUser.OpenSubKey(WordOptionsKey).GetValue("CheckSpellingAsYouType"))
-
         End Using
     End Sub
 
     <Fact>
     Public Sub ConditionsChooseTheMailToPrint()
-
         Using host As New Harness()
             Dim bySubject = host.NewRule("Subject")
             bySubject.ConditionTypeAllWanted = False

@@ -29,7 +29,6 @@ Public Class PrintPipelineTests
 
     <Fact>
     Public Sub PrintMessagePrintsThePdfByTheRuleAndAnswers()
-
         Using host As New Harness()
             Dim rule = host.NewRule("PDF & more")
             rule.OptionsPDFPageFrom = 2
@@ -70,7 +69,6 @@ Public Class PrintPipelineTests
             Assert.Equal("1", host.Setting("ImagePageScaling"))
             Assert.True(AutoPrintProShared.Files.WaitForFile(pdfFile, "AutoPrintPro", "Auto Print Pro"))
         End Using
-
     End Sub
 
     <Fact>
@@ -91,7 +89,6 @@ Public Class PrintPipelineTests
             Assert.Equal(png, jobs(1).Document)
             Assert.Equal("log lines", jobs(2).Text)
             Assert.Equal(pdf, jobs(3).Document)
-
         End Using
     End Sub
 
@@ -135,7 +132,6 @@ Public Class PrintPipelineTests
             rule.OptionsEmailPageTypes = 1
             rule.SettingsSetCategoryWhenSuccessfullyPrinted = "Printed"
             host.SaveRules(rule)
-
             Dim mail = host.AddMail("Long letter", String.Join(vbCrLf & vbCrLf, Enumerable.Range(1, 150).Select(Function(n) "Paragraph " & n)))
             host.Start()
 
@@ -151,7 +147,6 @@ Public Class PrintPipelineTests
             Assert.Equal("odd", job.Attribute("page-set"))
             Assert.Equal("2", job.Attribute("copies"))
             Assert.Equal("Printed", mail.Categories)
-
         End Using
     End Sub
 
@@ -204,7 +199,6 @@ Public Class PrintPipelineTests
             host.SaveRules(AttachmentsRule(host))
             Dim pdf As Byte() = File.ReadAllBytes(host.MakePdf("a.pdf", 1))
             Dim mail = host.AddMail("Forwarded", attachments:=Files("forwarded.eml", Harness.Bytes(MailWithPdf(pdf))))
-
             host.Start()
 
             host.NewItemEvent(mail)

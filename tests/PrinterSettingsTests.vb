@@ -24,7 +24,6 @@ Public Class PrinterSettingsTests
             IO.File.WriteAllText(saved, "<PageSettings>")
             Assert.NotNull(settings.FetchPageSettings(Harness.Printer))
             IO.File.Open(saved, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
-
         End Using
     End Sub
 
@@ -44,7 +43,6 @@ Public Class PrinterSettingsTests
 
             ' A printer that is not the default keeps settings aimed at itself. Listing the printers makes
             ' Mono read the queues again.
-
             Harness.Run("lpadmin", "-p FrontDesk -v cups-pdf:/ -E")
             Try
                 Assert.Contains("FrontDesk", Drawing.Printing.PrinterSettings.InstalledPrinters.Cast(Of String)())
@@ -54,9 +52,6 @@ Public Class PrinterSettingsTests
                 Harness.Run("lpadmin", "-x FrontDesk")
                 Assert.DoesNotContain("FrontDesk", Drawing.Printing.PrinterSettings.InstalledPrinters.Cast(Of String)())
             End Try
-
         End Using
-
     End Sub
 End Class
-

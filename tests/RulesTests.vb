@@ -65,7 +65,6 @@ Public Class RulesTests
             Assert.True(fromBackup.Load(backup))
             Assert.Equal("<AutoPrintRules/>", File.ReadAllText(backup))
             Assert.Equal("kept", File.ReadAllText(host.Setting("FileSettingsLocation")))
-
         End Using
     End Sub
 
@@ -94,7 +93,6 @@ Public Class RulesTests
 
     <Fact>
     Public Sub RulesAreFoundRemovedAndCopiedByTheirIds()
-
         Using host As New Harness()
             Dim rules As New CRules()
             Dim first = host.NewRule("First")
@@ -102,7 +100,6 @@ Public Class RulesTests
             first.OptionsPDFPageFrom = 4
             first.DateLastUsed = New Date(2020, 1, 2)
             first.OptionsAlwaysUseTheDefaultPrinterWanted = True
-
             Dim second = host.NewRule("Second")
             second.RuleId = 7
             rules.Add(first)
@@ -120,7 +117,6 @@ Public Class RulesTests
             Assert.Equal(Date.MinValue, copy.DateLastUsed)
             Assert.Equal(4, copy.OptionsPDFPageFrom)
             Assert.True(copy.OptionsAlwaysUseTheDefaultPrinterWanted)
-
             Assert.Equal(first.MonitoredFolderList.Item(0).EntryId, copy.MonitoredFolderList.Item(0).EntryId)
             Assert.NotSame(first.MonitoredFolderList.Item(0), copy.MonitoredFolderList.Item(0))
         End Using

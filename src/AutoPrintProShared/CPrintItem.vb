@@ -1205,7 +1205,6 @@ L0:
         If m_myWordApp IsNot Nothing Then CloseWord()
     End Function
 
-
     Private Function OpenWord() As Boolean
         Dim mydebug As Integer
         Dim attempts As Integer = 0
