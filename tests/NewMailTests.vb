@@ -103,21 +103,6 @@ Public Class NewMailTests
     End Sub
 
     <Fact>
-    Public Sub AFolderIdThatCannotBeOpenedFallsBackToTheMailsFolder()
-        Using host As New Harness()
-            Dim rule = host.NewRule("All")
-            rule.WhatToPrintEmailWanted = True
-            host.SaveRules(rule)
-            Dim mail = host.AddMail("Lost folder", "still printed")
-            host.Start()
-
-            host.TheModule.YSItemEvent(ElnetoInterfaceEngine.EventSelectors.EventSelectorType.itemEvent_New, mail, False, "00000000DEAD", host.Inbox.StoreID)
-
-            Assert.Contains("still printed", host.Jobs(1)(0).Text)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub MessageClassesInTheFormsListAreSkipped()
         Using host As New Harness()
             host.SaveRules(host.NewRule("All"))

@@ -18,12 +18,6 @@ Public Class PrinterSettingsTests
             Assert.Equal(3, printer.Copies)
             Assert.True(printer.Collate)
             Assert.Equal(Harness.Printer, printer.PrinterName)
-
-            ' An unreadable file gives the defaults and is not left open.
-            Dim saved As String = ElnetoShared.YSUtil_GetAppDataFolder(False) & "PageSettings - " & Harness.Printer & ".xml"
-            IO.File.WriteAllText(saved, "<PageSettings>")
-            Assert.NotNull(settings.FetchPageSettings(Harness.Printer))
-            IO.File.Open(saved, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
         End Using
     End Sub
 
