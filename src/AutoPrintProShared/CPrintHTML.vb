@@ -92,7 +92,6 @@ Public Class CPrintHTML
                 ' Pages is only honoured for a page-range print, e.g. FromPage 2 and ToPage 5 give
                 ' "2-5".
                 Dim strPageRangeCsv As String = CStr(nStartPage) & "-" & CStr(nEndPage)
-                Dim duplex As Printing.Duplex = ps.Duplex
                 ' If PrintRange matches none of these, printOut keeps its zero default.
                 If (ps.PrintRange = Printing.PrintRange.SomePages) Then
                     printOut = Word.WdPrintOutRange.wdPrintRangeOfPages

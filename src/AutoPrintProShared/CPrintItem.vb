@@ -1677,15 +1677,12 @@ L0:
                 debugSection = 9
                 myExcelWorksheets = myExcelWorkBook.Sheets
                 Dim myFromTo As Integer
-                Dim myToTo As Integer
                 If ProcessInfo.Rule.OptionsExcelWorksheetsToPrint < 0 Then
                     'printing last
                     myFromTo = myExcelWorksheets.Count
-                    myToTo = myExcelWorksheets.Count
                     WriteToLog("PrintXLS", "Printing last worksheet to " & myPrinterName)
                 Else
                     myFromTo = 1
-                    myToTo = 1
                     WriteToLog("PrintXLS", "Printing first worksheet to " & myPrinterName)
                 End If
                 debugSection = 10
