@@ -27,7 +27,8 @@ Public Class Harness
     ''' <summary>The button a dialog is answered with ("OK" always closes a plain message).</summary>
     Public Answer As String = "Yes"
     Public ReadOnly Dialogs As New List(Of String)
-    Private ReadOnly m_lastJobBefore As Integer
+    ''' <summary>When the test began: CUPS reuses job ids after a killed scheduler, so a new job is told by its document's time.</summary>
+    Private ReadOnly m_started As Date = Date.UtcNow
     Private m_watching As Boolean = True
     Private m_watcher As Threading.Thread
 
@@ -45,7 +46,6 @@ Public Class Harness
         OlApp = New Outlook.Application(ownerName)
         Inbox = OlApp.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
         Engine = New CEngine(OlApp)
-        m_lastJobBefore = NewJobIds().DefaultIfEmpty(0).Max()
         For Each pageSettings In Directory.GetFiles(YSUtil_GetAppDataFolder(False), "PageSettings - *.xml")
             File.Delete(pageSettings)
         Next
@@ -157,8 +157,8 @@ Public Class Harness
     End Sub
 
     Private Function NewJobIds() As List(Of Integer)
-        Return Directory.GetFiles(SpoolFolder, "d*-001").Select(Function(f) CInt(Path.GetFileName(f).Substring(1, 5))) _
-            .Where(Function(id) id > m_lastJobBefore).OrderBy(Function(id) id).ToList()
+        Return Directory.GetFiles(SpoolFolder, "d*-001").Where(Function(f) File.GetLastWriteTimeUtc(f) >= m_started) _
+            .Select(Function(f) CInt(Path.GetFileName(f).Substring(1, 5))).OrderBy(Function(id) id).ToList()
     End Function
 
     Public Shared Function Run(program As String, arguments As String) As String
