@@ -17,7 +17,7 @@ Partial Public Class CAutoPrintPro
     Private Sub EnsureDefaultSettings()
         Dim myOutlookFolders As New COutlookFolders()
 
-        Dim newFolder As Boolean
+        Dim newRule As Boolean
         Dim olApp As Outlook.Application
         Dim olNamespace As Outlook.NameSpace
         Dim olFolder As Outlook.MAPIFolder
@@ -62,9 +62,9 @@ Partial Public Class CAutoPrintPro
                     myRule = myRules.FindByTag("Renriza Inbox")
                     If myRule Is Nothing Then
                         myRule = New CRule()
-                        newFolder = True
+                        newRule = True
                     Else
-                        newFolder = False
+                        newRule = False
                     End If
 
                     ' An existing rule also gets RuleId reset to Count + 1, and its printer,
@@ -107,7 +107,7 @@ Partial Public Class CAutoPrintPro
                     myRule.OptionsMoveToFolderPath = olFolder.FullFolderPath
                     olFolder = Nothing
                     olNamespace = Nothing
-                    If newFolder Then
+                    If newRule Then
                         myRules.Add(myRule)
                     End If
 
@@ -124,9 +124,9 @@ Partial Public Class CAutoPrintPro
                     myRule = myRules.FindByTag("Print Attachments (toolbar button)")
                     If myRule Is Nothing Then
                         myRule = New CRule()
-                        newFolder = True
+                        newRule = True
                     Else
-                        newFolder = False
+                        newRule = False
                     End If
 
                     myRule.RuleId = myRules.Count() + 1
@@ -138,7 +138,7 @@ Partial Public Class CAutoPrintPro
                     myRule.WhatToPrintEmailWanted = False
                     myRule.WhatToPrintAttachmentsWanted = True
                     myRule.WhatToPrintAttachmentsFilter = "*.*"
-                    If newFolder Then
+                    If newRule Then
                         myRules.Add(myRule)
                     End If
 
@@ -153,9 +153,9 @@ Partial Public Class CAutoPrintPro
                     myRule = myRules.FindByTag("Print Both (toolbar button)")
                     If myRule Is Nothing Then
                         myRule = New CRule()
-                        newFolder = True
+                        newRule = True
                     Else
-                        newFolder = False
+                        newRule = False
                     End If
 
                     myRule.RuleId = myRules.Count() + 1
@@ -167,7 +167,7 @@ Partial Public Class CAutoPrintPro
                     myRule.WhatToPrintEmailWanted = True
                     myRule.WhatToPrintAttachmentsWanted = True
                     myRule.WhatToPrintAttachmentsFilter = "*.*"
-                    If newFolder Then
+                    If newRule Then
                         myRules.Add(myRule)
                     End If
 
@@ -182,9 +182,9 @@ Partial Public Class CAutoPrintPro
                     myRule = myRules.FindByTag("Print Emails (toolbar button)")
                     If myRule Is Nothing Then
                         myRule = New CRule()
-                        newFolder = True
+                        newRule = True
                     Else
-                        newFolder = False
+                        newRule = False
                     End If
 
                     myRule.RuleId = myRules.Count() + 1
@@ -196,7 +196,7 @@ Partial Public Class CAutoPrintPro
                     myRule.WhatToPrintEmailWanted = True
                     myRule.WhatToPrintAttachmentsWanted = False
                     myRule.WhatToPrintAttachmentsFilter = "*.*"
-                    If newFolder Then
+                    If newRule Then
                         myRules.Add(myRule)
                     End If
 
@@ -211,9 +211,9 @@ Partial Public Class CAutoPrintPro
                     myRule = myRules.FindByTag("Retry Printing (toolbar button)")
                     If myRule Is Nothing Then
                         myRule = New CRule()
-                        newFolder = True
+                        newRule = True
                     Else
-                        newFolder = False
+                        newRule = False
                     End If
 
                     myRule.RuleId = myRules.Count() + 1
@@ -225,7 +225,7 @@ Partial Public Class CAutoPrintPro
                     myRule.WhatToPrintEmailWanted = False
                     myRule.WhatToPrintAttachmentsWanted = True
                     myRule.WhatToPrintAttachmentsFilter = "*.*"
-                    If newFolder Then
+                    If newRule Then
                         myRules.Add(myRule)
                     End If
 
@@ -240,9 +240,9 @@ Partial Public Class CAutoPrintPro
                     myRule = myRules.FindByTag("Print Unread Items (toolbar button)")
                     If myRule Is Nothing Then
                         myRule = New CRule()
-                        newFolder = True
+                        newRule = True
                     Else
-                        newFolder = False
+                        newRule = False
                     End If
 
                     myRule.RuleId = myRules.Count() + 1
@@ -254,7 +254,7 @@ Partial Public Class CAutoPrintPro
                     myRule.WhatToPrintEmailWanted = False
                     myRule.WhatToPrintAttachmentsWanted = True
                     myRule.WhatToPrintAttachmentsFilter = "*.*"
-                    If newFolder Then
+                    If newRule Then
                         myRules.Add(myRule)
                     End If
 

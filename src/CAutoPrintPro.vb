@@ -149,15 +149,13 @@ Error_Renamed:
     ''' </summary>
     Private Function YSShutdown() As Integer Implements IModuleAPI.YSShutdown
         'the engine has requested that we shut down the module
-        Dim msg As String
         Dim retval As Integer
 
         'turn on error trap
         On Error GoTo Error_Renamed
 
         If Not (GlobalShared.m_engine Is Nothing) Then
-            msg = "Shutdown"
-            WriteToLog(msg, "AutoPrintPro is stopping")
+            WriteToLog("Shutdown", "AutoPrintPro is stopping")
 
             ' Passes back the value read at explorer open. AdjustRegistryKey writes it when the
             ' current value differs.
@@ -187,7 +185,6 @@ Error_Renamed:
         'turn on error trap
         On Error GoTo Error_Renamed
 
-        Dim monitoredOutlookFolder As String
         Dim pos As Integer
         Dim haveRules As Boolean
         Dim theFileName As String
@@ -207,9 +204,9 @@ Error_Renamed:
             ' "Print:C:\a.pdf;UsingRule:Inbox", pos is 15, so this takes 8 characters from index 6
             ' and gives "C:\a.pdf". Without "UsingRule:", pos is -1 and Substring raises, which
             ' ends in the error handler.
-            monitoredOutlookFolder = theMessage.Substring(6, pos - 6 - 1)
+            theFileName = theMessage.Substring(6, pos - 6 - 1)
             ' Every ";" is removed, including any that belong to the file name itself.
-            monitoredOutlookFolder = monitoredOutlookFolder.Replace(";", "")
+            theFileName = theFileName.Replace(";", "")
 
             ' A missing olApp is only logged, and processing goes on.
             If GlobalShared.m_engine.olApp Is Nothing Then
@@ -217,9 +214,7 @@ Error_Renamed:
             End If
 
             processRule = Nothing
-            ' Here theFileName receives the rule tag, and monitoredOutlookFolder holds the file
-            ' path.
-            theFileName = theMessage.Substring(pos + Len("UsingRule:"))
+            ruleTagToUse = theMessage.Substring(pos + Len("UsingRule:"))
 
             'Load all rules to begin with
             rules = New CRules()
@@ -227,10 +222,10 @@ Error_Renamed:
 
             'Now find the correct one
             If haveRules Then
-                processRule = rules.FindByTag(theFileName)
+                processRule = rules.FindByTag(ruleTagToUse)
                 If processRule Is Nothing Then
                     'The rule we are trying to get to is missing.
-                    WriteToLog("YSSendMessage", "Error occurred. Reason: Rule not found: " & theFileName)
+                    WriteToLog("YSSendMessage", "Error occurred. Reason: Rule not found: " & ruleTagToUse)
                 End If
             End If
             If processRule IsNot Nothing Then
@@ -242,7 +237,7 @@ Error_Renamed:
                 _ProcessPrint.ProcessInfo.LangStrings = m_langStrings
                 _ProcessPrint.ProcessInfo.Rule = processRule
                 _ProcessPrint.ProcessInfo.PrintPDF = True
-                _ProcessPrint.ProcessInfo.PrintFileName = monitoredOutlookFolder
+                _ProcessPrint.ProcessInfo.PrintFileName = theFileName
                 ' The flag must be set before the thread starts, or the wait below could see False
                 ' and return before printing begins. DoWork clears it even after catching an
                 ' exception, so the wait ends once the thread returns.
@@ -256,12 +251,12 @@ Error_Renamed:
                     System.Windows.Forms.Application.DoEvents()
                     Thread.Sleep(100)
                 End While
-                WriteToLog("YSSendMessage", "Printing: " & monitoredOutlookFolder)
+                WriteToLog("YSSendMessage", "Printing: " & theFileName)
                 If _ProcessPrint.ProcessInfo.success Then
-                    WriteToLog("YSSendMessage", "Successfully printed: " & monitoredOutlookFolder)
+                    WriteToLog("YSSendMessage", "Successfully printed: " & theFileName)
                     YSSendMessage = "True"
                 Else
-                    WriteToLog("YSSendMessage", "Failed to print: " & monitoredOutlookFolder)
+                    WriteToLog("YSSendMessage", "Failed to print: " & theFileName)
                     YSSendMessage = "False"
                 End If
                 ' Success has already been read, and the object is not used after this.
@@ -317,7 +312,7 @@ Error_Renamed:
 
         Dim olApp As Outlook.Application
         Dim olNamespace As Outlook.NameSpace
-        Dim errDescription As String
+        Dim toolTip As String
         Dim rules As CRules
         Dim haveRules As Boolean
         Dim myOutlookFolders As COutlookFolders
@@ -344,25 +339,25 @@ Error_Renamed:
 
         'Add the toolbar buttons
         caption = "Print All Using Rules"
-        errDescription = "Run every email in this folder through all enabled rules and print if successful"
+        toolTip = "Run every email in this folder through all enabled rules and print if successful"
         ' The button ids passed here must match the Case values in YSButtonAction.
-        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintAllButtonId, 160, errDescription, True, explorer, "AutoPrintPro-PrintFolder", caption)
+        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintAllButtonId, 160, toolTip, True, explorer, "AutoPrintPro-PrintFolder", caption)
 
         caption = "Retry Printing"
-        errDescription = "Try to print all the items with the failed category"
-        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerRetryPrintButtonId, 161, errDescription, False, explorer, "AutoPrintPro-RetryPrint", caption)
+        toolTip = "Try to print all the items with the failed category"
+        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerRetryPrintButtonId, 161, toolTip, False, explorer, "AutoPrintPro-RetryPrint", caption)
 
         caption = "Print Emails"
-        errDescription = "Print selected emails only."
-        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintEmailButtonId, 162, errDescription, False, explorer, "AutoPrintPro-PrintEmails", caption)
+        toolTip = "Print selected emails only."
+        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintEmailButtonId, 162, toolTip, False, explorer, "AutoPrintPro-PrintEmails", caption)
 
         caption = "Print Both"
-        errDescription = "Print selected emails with attachments."
-        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintBothButtonId, 163, errDescription, False, explorer, "AutoPrintPro-PrintBoth", caption)
+        toolTip = "Print selected emails with attachments."
+        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintBothButtonId, 163, toolTip, False, explorer, "AutoPrintPro-PrintBoth", caption)
 
         caption = "Print Attachments"
-        errDescription = "Print attachments of selected emails."
-        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintAttachmentsButtonId, 164, errDescription, False, explorer, "AutoPrintPro-PrintAttachments", caption)
+        toolTip = "Print attachments of selected emails."
+        Call GlobalShared.m_engine.YSAddButtonExplorer(Me, m_explorerPrintAttachmentsButtonId, 164, toolTip, False, explorer, "AutoPrintPro-PrintAttachments", caption)
 
         'Add a subscription for each monitored folder of our rules
 
@@ -510,7 +505,7 @@ Error_Renamed:
         Dim printedOneOrMoreEmails As Integer
         Dim retval As Boolean
         Dim alreadyPrintedWanted As Boolean
-        Dim markToRetry As Boolean
+        Dim promptBeforePrintingWanted As Boolean
         Dim printEachEmailOnlyOnceWanted As Boolean
         Dim currentCount As Integer
 
@@ -536,10 +531,9 @@ Error_Renamed:
 
                 lErr = 2
                 ' GetSetting returns text that is converted to Boolean here, so a stored value
-                ' other than True or False raises and goes to the error handler. markToRetry here
-                ' only means "prompt before printing".
-                markToRetry = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
-                If markToRetry Then
+                ' other than True or False raises and goes to the error handler.
+                promptBeforePrintingWanted = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
+                If promptBeforePrintingWanted Then
                     ' DefaultButton2 makes No the default answer, so pressing Enter does not start
                     ' a bulk print.
                     confirmRealyWanted = MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2
@@ -673,8 +667,8 @@ Error_Renamed:
 
                     Dim confirmRetryWanted As MsgBoxStyle
 
-                    markToRetry = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
-                    If markToRetry Then
+                    promptBeforePrintingWanted = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
+                    If promptBeforePrintingWanted Then
                         confirmRetryWanted = MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2
                         If MsgBox("Do you want to print all emails and/or attachments in this folder with the " & processRule.SettingsSetCategoryWhenFailureToPrint & " category?", confirmRetryWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
@@ -773,8 +767,8 @@ Error_Renamed:
 
                     Dim confirmPrintWanted As MsgBoxStyle
 
-                    markToRetry = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
-                    If markToRetry Then
+                    promptBeforePrintingWanted = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
+                    If promptBeforePrintingWanted Then
                         confirmPrintWanted = MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2
                         If MsgBox("Do you want to print all selected emails in this folder?", confirmPrintWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
@@ -870,8 +864,8 @@ Error_Renamed:
 
                     Dim confirmPrintWanted As MsgBoxStyle
 
-                    markToRetry = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
-                    If markToRetry Then
+                    promptBeforePrintingWanted = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
+                    If promptBeforePrintingWanted Then
                         confirmPrintWanted = MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2
                         If MsgBox("Do you want to print all selected emails and/or attachments in this folder?", confirmPrintWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
@@ -966,8 +960,8 @@ Error_Renamed:
 
                     Dim confirmPrintWanted As MsgBoxStyle
 
-                    markToRetry = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
-                    If markToRetry Then
+                    promptBeforePrintingWanted = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PromptBeforeFolderPrintingWanted", "True")
+                    If promptBeforePrintingWanted Then
                         confirmPrintWanted = MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2
                         If MsgBox("Do you want to print attachments of all selected emails in this folder?", confirmPrintWanted, "Auto Print Pro") = MsgBoxResult.Yes Then
                             'Do nothing keep processing the your answer
@@ -1141,7 +1135,7 @@ Error_Renamed:
                     Dim printEachEmailOnlyOnceWanted As Boolean
                     printEachEmailOnlyOnceWanted = GetSetting(YSUtil_GetAppTitle(), "AutoPrintPro", "PrintEachEmailOnlyOnceWanted", "False")
 
-                    Dim olApp1 As Outlook.Application = GlobalShared.m_engine.olApp
+                    olApp = GlobalShared.m_engine.olApp
 
                     'Fetch a redemption RDO object to continue processing
                     myRDOMail = FetchRDOMail(item)
@@ -1173,7 +1167,7 @@ Error_Renamed:
 
                         ' With retriesOnlyWanted False, rules are chosen by their match
                         ' conditions, not by category.
-                        okayToPrint = PrintOneItem(myRDOMail, rules, olApp1, printEachEmailOnlyOnceWanted, myFolder, False)
+                        okayToPrint = PrintOneItem(myRDOMail, rules, olApp, printEachEmailOnlyOnceWanted, myFolder, False)
 
                         If okayToPrint Then 'if the item was printed then add it to the store
                             rulesWereUsed = True
@@ -1186,7 +1180,7 @@ Error_Renamed:
                     YSUtil_DestroyComObject(myRDOMail)
                     myRDOMail = Nothing
                     'destroy the Outlook object
-                    olApp1 = Nothing
+                    olApp = Nothing
                 End If
 
                 ' Saved only when a rule printed.
@@ -1228,9 +1222,6 @@ Error_Renamed:
         Dim processRuleId As Integer
         Dim weMustProcess As Boolean
 
-        Dim msg As String
-        Dim msg2 As String
-
         Dim result As Boolean = False
         Dim theCurrentCategories As String
         Dim catToPrint As String
@@ -1246,22 +1237,16 @@ Error_Renamed:
             If Not isAMonitoredFolder Then
                 'not in a folder that we care about
                 cntr = 166
-                msg = "PrintOneItem"
-                msg2 = "Rule " & processRuleId & ": Folder (nothing) is a monitored folder: " & isAMonitoredFolder
-                WriteToLog(msg, msg2)
+                WriteToLog("PrintOneItem", "Rule " & processRuleId & ": Folder (nothing) is a monitored folder: " & isAMonitoredFolder)
             Else
                 cntr = 168
                 ' The Outlook folder is fetched only to name it in the log and is released at
                 ' once.
                 Dim olFolder As Outlook.MAPIFolder = myFolder.FetchOutlookFolder(olApp)
                 If olFolder Is Nothing Then
-                    msg2 = "PrintOneItem"
-                    msg = "Rule " & processRuleId & ": Folder (which cannot be found) is a monitored folder: " & isAMonitoredFolder
-                    WriteToLog(msg2, msg)
+                    WriteToLog("PrintOneItem", "Rule " & processRuleId & ": Folder (which cannot be found) is a monitored folder: " & isAMonitoredFolder)
                 Else
-                    msg = "PrintOneItem"
-                    msg2 = "Rule " & processRuleId & ": Folder " & myFolder.Name & " is a monitored folder: " & isAMonitoredFolder
-                    WriteToLog(msg, msg2)
+                    WriteToLog("PrintOneItem", "Rule " & processRuleId & ": Folder " & myFolder.Name & " is a monitored folder: " & isAMonitoredFolder)
                 End If
                 olFolder = Nothing
             End If
@@ -1274,9 +1259,7 @@ Error_Renamed:
                     theCurrentCategories = If(myRDOMail.Categories, "")
                     weMustProcess = theCurrentCategories.Contains(processRule.SettingsSetCategoryWhenFailureToPrint)
 
-                    msg2 = "PrintOneItem"
-                    msg = "Retrying with email categories: " & theCurrentCategories & "; Rule.Category: " & processRule.SettingsSetCategoryWhenFailureToPrint & "; Matched: " & weMustProcess
-                    WriteToLog(msg2, msg)
+                    WriteToLog("PrintOneItem", "Retrying with email categories: " & theCurrentCategories & "; Rule.Category: " & processRule.SettingsSetCategoryWhenFailureToPrint & "; Matched: " & weMustProcess)
 
                     catToPrint = processRule.SettingsSetCategoryWhenFailureToPrint
 
@@ -1301,9 +1284,7 @@ Error_Renamed:
                     cntr = 18
                     weMustProcess = processRule.IsAMatch(myRDOMail)
 
-                    msg = "PrintOneItem"
-                    msg2 = "Rule " & processRuleId & ": Matched conditions: " & weMustProcess
-                    WriteToLog(msg, msg2)
+                    WriteToLog("PrintOneItem", "Rule " & processRuleId & ": Matched conditions: " & weMustProcess)
                 End If
 
                 If weMustProcess Then
@@ -1312,9 +1293,7 @@ Error_Renamed:
                     'if the rule not a match then nothing happens on a successful call
                     If processRule.Print(GlobalShared.m_rdoSession, olApp, m_langStrings, myRDOMail) Then
                         result = True
-                        msg = "PrintOneItem"
-                        msg2 = "PrintEachEmailOnlyOnceWanted: " & printEachEmailOnlyOnceWanted
-                        WriteToLog(msg, msg2)
+                        WriteToLog("PrintOneItem", "PrintEachEmailOnlyOnceWanted: " & printEachEmailOnlyOnceWanted)
                         If printEachEmailOnlyOnceWanted Then
                             processRule = Nothing
                             Exit For
@@ -1341,7 +1320,7 @@ Error_Renamed:
         On Error GoTo Error_Renamed
 
         Dim cntr As Integer = 2
-        Dim oneTimeRetryOnFail As Boolean
+        Dim messageClassAllowed As Boolean
         Dim olApp As Outlook.Application
         Dim reInitFetch As Boolean
         Dim myRDOMail As RDOMail
@@ -1362,10 +1341,10 @@ Error_Renamed:
         End If
 
         cntr = 6
-        ' oneTimeRetryOnFail holds whether the message class is allowed. When it is False, the
-        ' function returns Nothing and callers skip the item.
-        oneTimeRetryOnFail = MyAllowedMessageClass(olItem.MessageClass)
-        If oneTimeRetryOnFail Then
+        ' When the message class is not allowed, the function returns Nothing and callers skip the
+        ' item.
+        messageClassAllowed = MyAllowedMessageClass(olItem.MessageClass)
+        If messageClassAllowed Then
             cntr = 8
             reInitFetch = True
             olApp = GlobalShared.m_engine.olApp
@@ -1573,22 +1552,15 @@ Error_Renamed:
                 Dim keyword As String
                 keyword = keywords.PhraseItem(cntr)
 
-                Dim msg As String
-                Dim msg2 As String
-
                 Dim myPhrase As String
-                msg = "AllowedMessageClass"
-                msg2 = "Checking " & messageClassName & " vs " & keyword
-                WriteToLog(msg, msg2)
+                WriteToLog("AllowedMessageClass", "Checking " & messageClassName & " vs " & keyword)
 
                 If messageClassName.Equals(keyword, StringComparison.CurrentCultureIgnoreCase) Then
                     Return False
                 End If
                 If (messageClassName.StartsWith("IPM.Note.")) Then
                     myPhrase = messageClassName.Replace("IPM.Note.", "")
-                    msg2 = "AllowedMessageClass"
-                    msg = "Checking " & myPhrase & " vs " & keyword
-                    WriteToLog(msg2, msg)
+                    WriteToLog("AllowedMessageClass", "Checking " & myPhrase & " vs " & keyword)
                     If (myPhrase.Equals(keyword, StringComparison.CurrentCultureIgnoreCase)) Then
                         Return False
                     End If
@@ -1702,8 +1674,6 @@ Error_Renamed:
     Private Function IsAlreadyPrinted(myEntryId As String) As Boolean
         'see if we have printed this email already - not doing it twice
 
-        Dim retval As Boolean = False
-
         Dim isaMatch As Boolean = False
 
         If myEntryId <> "" Then
@@ -1723,9 +1693,7 @@ Error_Renamed:
             End If
         End If
 
-        retval = isaMatch
-
-        Return retval
+        Return isaMatch
     End Function
 
     ''' <summary>
