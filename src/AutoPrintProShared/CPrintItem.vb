@@ -603,7 +603,7 @@ L0:
         End Select
         Return ret
     End Function
-    Private Function CheckPrintAttachmentsWanted(ByVal fileExt As String) As Boolean
+    Private Function CheckPrintAttachmentsWanted(ByVal attachmentName As String) As Boolean
         Dim myPrintAttachmentsWanted As Boolean
         Dim myAttachmentsFilterText As String
         Dim myResult As Integer
@@ -616,7 +616,7 @@ L0:
         If myPrintAttachmentsWanted Then
 
             myAttachmentsFilterText = ProcessInfo.Rule.WhatToPrintAttachmentsFilter
-            myFilterPeriod = Left(fileExt, 1)
+            myFilterPeriod = Left(attachmentName, 1)
 
             If myFilterPeriod <> "." Then
                 myFilterPeriod = "."
@@ -624,9 +624,9 @@ L0:
                 myFilterPeriod = ""
             End If
 
-            myResult = ElnetoShared.CYSUtil.YSUtil_CompareFilter(fileExt, myAttachmentsFilterText)
+            myResult = ElnetoShared.CYSUtil.YSUtil_CompareFilter(attachmentName, myAttachmentsFilterText)
             WriteToLog("CheckPrintAttachmentsWanted", "FilterAttachmentsText comparison: " _
-                & myAttachmentsFilterText & " vs " & fileExt & " = " & myResult & " (False = 0, anything else True)")
+                & myAttachmentsFilterText & " vs " & attachmentName & " = " & myResult & " (False = 0, anything else True)")
 
             If myResult Then
                 CheckPrintAttachmentsWanted = True
@@ -683,7 +683,7 @@ L0:
         Try
             WriteToLog("PrintPub", "Entering to print the Publisher File")
             debugSection = 2
-            myPubApp = CType(New Microsoft.Office.Interop.Publisher.Application, Microsoft.Office.Interop.Publisher.Application)
+            myPubApp = New Microsoft.Office.Interop.Publisher.Application
             myPubDocument = myPubApp.Open(strPath, True, False, Microsoft.Office.Interop.Publisher.PbSaveOptions.pbDoNotSaveChanges)
             debugSection = 4
             If myPubDocument IsNot Nothing Then
@@ -1067,7 +1067,7 @@ L0:
         'Open with read permission
         Dim newFile As Scripting.TextStream
         If filesystemobj.FileExists(FilePath) Then
-            newFile = filesystemobj.OpenTextFile(FilePath, Scripting.IOMode.ForReading, False, 0)
+            newFile = filesystemobj.OpenTextFile(FilePath, Scripting.IOMode.ForReading, False, Scripting.Tristate.TristateFalse)
             msgString = newFile.ReadAll()  'put the txt file into a string
             newFile.Close() 'close the text file, will reopen shortly
             newFile = Nothing
@@ -1081,7 +1081,7 @@ L0:
             End If
             If returnVal Then 'is anything actually changed
                 If filesystemobj.FileExists(FilePath) Then
-                    newFile = filesystemobj.OpenTextFile(FilePath, Scripting.IOMode.ForWriting, False, 0)
+                    newFile = filesystemobj.OpenTextFile(FilePath, Scripting.IOMode.ForWriting, False, Scripting.Tristate.TristateFalse)
                     newFile.Write(msgString)
                     newFile.Close()
                 End If
@@ -1214,7 +1214,7 @@ L0:
         While Not success And attempts < 10
             Try
 
-                m_myWordApp = CType(New Microsoft.Office.Interop.Word.Application, Microsoft.Office.Interop.Word.Application)
+                m_myWordApp = New Microsoft.Office.Interop.Word.Application
                 Dim idleFound As Boolean = False
                 Dim iterations As Integer = 0
 
@@ -1460,7 +1460,7 @@ L0:
             Dim newFont As Microsoft.Office.Interop.Word.Font
             If myNameSourceRange.Font Is Nothing Then
                 mydebug = 43
-                newFont = CType(New Microsoft.Office.Interop.Word.Font, Microsoft.Office.Interop.Word.Font)
+                newFont = New Microsoft.Office.Interop.Word.Font
                 mydebug = 44
                 myNameSourceRange.Font = newFont
             Else
@@ -1511,12 +1511,12 @@ L0:
     Private Function FetchMailboxOwnerName(ByVal myRDOMail As RDOMail) As String
         On Error GoTo L0
         Dim myDebug As Integer = 4
-        Dim UserOUTLOOKEEPNAME As String
+        Dim currentUserName As String
         Dim myOwner As Redemption.RDOAddressEntry
         Dim myExchangeMailBoxStore As Redemption.RDOExchangeMailboxStore
         Dim myStore As Redemption.RDOStore
         myOwner = ProcessInfo.RdoSession.CurrentUser()
-        UserOUTLOOKEEPNAME = myOwner.Name
+        currentUserName = myOwner.Name
         myOwner = Nothing
 
         myDebug = 6
@@ -1553,7 +1553,7 @@ L0:
         errDescription = myErr.Description
         myErrorText = "Error occurred at line " & myDebug & ".  Reason: " & errDescription
         ElnetoShared.CYSUtil.YSUtil_MsgBox(myErrorText, MsgBoxResult.Ok, "AutoPrintPro.FetchMailboxOwnerName")
-        FetchMailboxOwnerName = UserOUTLOOKEEPNAME
+        FetchMailboxOwnerName = currentUserName
         Exit Function
 
     End Function
@@ -1623,7 +1623,7 @@ L0:
         Dim myPrinterToPage As Integer
         Dim myPrinterName As String
         Dim Temp As Object = Nothing
-        Dim ReadOnly_Renamed As Integer = 2
+        Dim myUpdateLinks As Integer = 2
         Dim debugSection As Integer = 2
         On Error GoTo L0
         PrintXLS = False
@@ -1649,9 +1649,9 @@ L0:
 
             myExcelPassword = myEncryption.Decrypt(ProcessInfo.Rule.OptionsExcelPassword)
             myEncryption = Nothing
-            myExcelWorkBook = myExcelWorkBooks.Open(strPath, ReadOnly_Renamed, True, , myExcelPassword)
+            myExcelWorkBook = myExcelWorkBooks.Open(strPath, myUpdateLinks, True, , myExcelPassword)
         Else
-            myExcelWorkBook = myExcelWorkBooks.Open(strPath, ReadOnly_Renamed, True)
+            myExcelWorkBook = myExcelWorkBooks.Open(strPath, myUpdateLinks, True)
         End If
 
 
@@ -1676,17 +1676,17 @@ L0:
             Else
                 debugSection = 9
                 myExcelWorksheets = myExcelWorkBook.Sheets
-                Dim myFromTo As Integer
+                Dim mySheetIndex As Integer
                 If ProcessInfo.Rule.OptionsExcelWorksheetsToPrint < 0 Then
                     'printing last
-                    myFromTo = myExcelWorksheets.Count
+                    mySheetIndex = myExcelWorksheets.Count
                     WriteToLog("PrintXLS", "Printing last worksheet to " & myPrinterName)
                 Else
-                    myFromTo = 1
+                    mySheetIndex = 1
                     WriteToLog("PrintXLS", "Printing first worksheet to " & myPrinterName)
                 End If
                 debugSection = 10
-                myExcelWorksheets.Item(myFromTo).PrintOutEx(, , myPrinterCopies, , myPrinterName, Temp, myPrinterCollate, Temp)
+                myExcelWorksheets.Item(mySheetIndex).PrintOutEx(, , myPrinterCopies, , myPrinterName, Temp, myPrinterCollate, Temp)
                 ElnetoShared.CYSUtil.YSUtil_DestroyComObject(myExcelWorksheets)
                 myExcelWorksheets = Nothing
             End If
@@ -2105,15 +2105,14 @@ L0:
             Else
                 Dim SHELL_EXECUTE_ERROR As Int32 = 0
                 Dim WindowActionVerb As String = "print"
-                Dim myFlags As String = ""
+                Dim workingdir As String = ""
 
-                Dim FilePath As String = ""
+                Dim parms As String = ""
 
                 debugSection = 40
 
-                SHELL_EXECUTE_ERROR = SafeNativeMethods.ShellExecute(SHELL_EXECUTE_ERROR, WindowActionVerb, destFileName, FilePath, myFlags, 0)
-                Dim printattachment As Boolean = True
-                SHELL_EXECUTE_ERROR = SHELL_EXECUTE_ERROR > 32 OrElse ProcessStartPrint(destFileName, printattachment)
+                SHELL_EXECUTE_ERROR = SafeNativeMethods.ShellExecute(SHELL_EXECUTE_ERROR, WindowActionVerb, destFileName, parms, workingdir, 0)
+                SHELL_EXECUTE_ERROR = SHELL_EXECUTE_ERROR > 32 OrElse ProcessStartPrint(destFileName, True)
 
                 If SHELL_EXECUTE_ERROR = True Then
                     PrintZip = True
