@@ -200,8 +200,6 @@ Public Class COutlookFolders
     Function AsAList(Optional ByVal delimiter As String = "; ") As String
         On Error GoTo L0
 
-        Dim outString As String = ""
-
         Dim index As Integer
 
         Dim curStr As String = ""

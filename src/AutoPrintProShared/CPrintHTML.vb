@@ -41,7 +41,7 @@ Public Class CPrintHTML
         ' ln records the last step reached so the error message can report where the failure
         ' happened.
         Dim ln As Integer = 2
-        Dim pump As Boolean = False
+        Dim printed As Boolean = False
         On Error GoTo Err_Handler
         WriteToLog("PrintHTMLW", "Preparing to print " & strPath)
         ln = 4
@@ -70,7 +70,7 @@ Public Class CPrintHTML
             If Not wordDoc Is Nothing Then
 
                 ln = 12
-                wordDoc.ActiveWindow.Selection.HomeKey(Word.WdStoryType.wdTextFrameStory, Word.WdMovementType.wdMove)
+                wordDoc.ActiveWindow.Selection.HomeKey(Word.WdUnits.wdLine, Word.WdMovementType.wdMove)
                 wordDoc.ActiveWindow.Selection.InsertBreak()
 
                 Dim wordPageSetup As Word.PageSetup = wordDoc.PageSetup
@@ -113,7 +113,7 @@ Public Class CPrintHTML
                 ln = 22
                 ' From here on, a later failure still returns True, because the print call has
                 ' already returned.
-                pump = True
+                printed = True
                 WriteToLog("PrintHTMLW", "Successfully printed " & strPath)
 
                 wordDoc.Close(SaveChanges:=False, OriginalFormat:=Missing.Value, RouteDocument:=Missing.Value)
@@ -129,12 +129,12 @@ Public Class CPrintHTML
         wordDoc = Nothing
         wordapp = Nothing
 
-        Return pump
+        Return printed
 Err_Handler:
         YSUtil_MsgBox("Error occurred at line & " & CStr(ln) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrintPro.PrintHTMLW")
         If Not wordDoc Is Nothing Then wordDoc.Close(SaveChanges:=False, OriginalFormat:=Missing.Value, RouteDocument:=Missing.Value)
         If Not wordapp Is Nothing Then wordapp.Quit(SaveChanges:=False, OriginalFormat:=Missing.Value, RouteDocument:=Missing.Value) : YSUtil_DestroyComObject(wordapp)
-        Return pump
+        Return printed
 
     End Function
 
@@ -165,7 +165,7 @@ Err_Handler:
     End Function
 
     Private Function PrintHTMLWithIE(strPath As String, rule As CRule) As Boolean
-        Dim pump As Boolean = False
+        Dim printed As Boolean = False
         Dim ln As Integer = 2
         On Error GoTo Err_Handler
         ' This flag is cleared by DocumentCompleted after printing, or by the timeout in the wait
@@ -184,7 +184,7 @@ Err_Handler:
 
 Err_Handler:
         YSUtil_MsgBox("Error occurred at line & " & CStr(ln) & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "AutoPrintPro.PrintHTMLN")
-        Return pump
+        Return printed
     End Function
 
     Private Sub m_ie_DocumentCompleted(sender As Object, e As WebBrowserDocumentCompletedEventArgs) Handles m_ie.DocumentCompleted

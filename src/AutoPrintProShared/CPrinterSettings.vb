@@ -22,7 +22,7 @@ Public Class CPrinterSettings
         Dim myPageSettings As PageSettings = Nothing
         Dim myPageSettingsX As PageSettings
         Dim xDoc As Xml.Serialization.XmlSerializer
-        Dim objWriter As System.IO.StreamReader
+        Dim objReader As System.IO.StreamReader
         Dim myXmlFileName As String
         Dim printerSettingsX As PrinterSettings
 
@@ -42,12 +42,12 @@ Public Class CPrinterSettings
 
 116:    If IO.File.Exists(myXmlFileName) Then
 118:        mintStage = 8
-120:        objWriter = New System.IO.StreamReader(myXmlFileName)
+120:        objReader = New System.IO.StreamReader(myXmlFileName)
 122:        myPageSettingsX = Nothing
-124:        myPageSettingsX = TryCast(xDoc.Deserialize(objWriter), PageSettings)
-126:        objWriter.Close()
-128:        objWriter.Dispose()
-130:        objWriter = Nothing
+124:        myPageSettingsX = TryCast(xDoc.Deserialize(objReader), PageSettings)
+126:        objReader.Close()
+128:        objReader.Dispose()
+130:        objReader = Nothing
         Else
             ' A new PageSettings starts on the default printer, so renaming here makes the unsaved
             ' result target the requested printer.
@@ -66,7 +66,7 @@ L0:
 
         ' The number shown is the stage value (2, 4, 6 or 8), not a source line.
         YSUtil_MsgBox("Error occurred at line " & mintStage & ".  Reason: " & Err.Description, MsgBoxResult.Ok, mcstrMethodName)
-        If objWriter IsNot Nothing Then objWriter.Close()
+        If objReader IsNot Nothing Then objReader.Close()
         ' The variable is cleared before deserializing, so it is Nothing here when the read
         ' failed.
         If myPageSettingsX Is Nothing Then myPageSettingsX = New PageSettings

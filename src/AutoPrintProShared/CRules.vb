@@ -181,7 +181,7 @@ Catch_Exception:
         On Error GoTo Catch_Exception
 
         Dim xmlString As String
-        Dim foundNothing As Boolean = False
+        Dim loaded As Boolean = False
         Dim textReader As StreamReader
         Dim fileName As String
 
@@ -203,7 +203,7 @@ Catch_Exception:
 
                 ' Rules are appended to m_rules. Nothing is cleared first, so a second Load on the
                 ' same instance adds the rules again.
-                foundNothing = ReadSettingsFromXML(xmlString)
+                loaded = ReadSettingsFromXML(xmlString)
 
                 textReader.Close()
                 textReader.Dispose()
@@ -222,13 +222,13 @@ Catch_Exception:
 
                 ' A missing file also returns True, the same as a successful read. Only a failed
                 ' read or an error here returns False.
-                foundNothing = True
+                loaded = True
 
             End If
 
         End If
 
-        Return foundNothing
+        Return loaded
 
 Catch_Exception:
 
@@ -332,15 +332,15 @@ Catch_Exception:
         On Error GoTo Catch_Exception
 
         Dim xmlDoc As XmlDocument
-        Dim xmlListOfAllAccountss As XmlNodeList
-        Dim xmlSingleAccount As XmlNode
+        Dim xmlRulesElements As XmlNodeList
+        Dim xmlRulesElement As XmlNode
         Dim i As Integer
         Dim xmlChildNode As XmlNode
         Dim j As Integer
         Dim key As String
         Dim value As String
         Dim rule As CRule
-        Dim stringOfTicks As String
+        Dim dateText As String
         ' A progress marker shown in the error message: 2 before parsing, 10 once parsed, 500 once
         ' any folder list was reached.
         Dim line As Integer = 2
@@ -349,7 +349,7 @@ Catch_Exception:
         Dim xmlNode As XmlNode
         Dim k As Integer
         Dim folder As COutlookFolder
-        Dim haveWeDoneItByTag As Boolean
+        Dim folderWasFixed As Boolean
 
         ReadSettingsFromXML = False
         m_uniqueFoldersList = New COutlookFolders()
@@ -358,14 +358,14 @@ Catch_Exception:
         xmlDoc.LoadXml(theXMLString)
         'Set the Rule information.
         line = 10
-        xmlListOfAllAccountss = xmlDoc.GetElementsByTagName("AutoPrintRules")
+        xmlRulesElements = xmlDoc.GetElementsByTagName("AutoPrintRules")
         ' Only the first AutoPrintRules element is read. If it is absent, this is Nothing and the
         ' next line fails into the error handler.
-        xmlSingleAccount = xmlListOfAllAccountss.Item(0)
+        xmlRulesElement = xmlRulesElements.Item(0)
         ' Every child node of the root becomes a rule, whatever its name.
-        For i = 0 To xmlSingleAccount.ChildNodes.Count - 1
+        For i = 0 To xmlRulesElement.ChildNodes.Count - 1
             rule = New CRule
-            xmlChildNode = xmlSingleAccount.ChildNodes.Item(i)
+            xmlChildNode = xmlRulesElement.ChildNodes.Item(i)
             xmlNodeList = xmlChildNode.ChildNodes
 
             For j = 0 To xmlNodeList.Count - 1
@@ -393,16 +393,16 @@ Catch_Exception:
                 ElseIf key = "Tag" Then
                     rule.Tag = XMLDecode(value)
                 ElseIf key = "DateCreated" Then
-                    stringOfTicks = XMLDecode(value)
+                    dateText = XMLDecode(value)
                     ' An empty value is skipped, so the property keeps whatever CRule set when it
                     ' was created.
-                    If stringOfTicks <> "" Then rule.DateCreated = stringOfTicks
+                    If dateText <> "" Then rule.DateCreated = dateText
                 ElseIf key = "DateModified" Then
-                    stringOfTicks = XMLDecode(value)
-                    If stringOfTicks <> "" Then rule.DateModified = stringOfTicks
+                    dateText = XMLDecode(value)
+                    If dateText <> "" Then rule.DateModified = dateText
                 ElseIf key = "DateLastUsed" Then
-                    stringOfTicks = XMLDecode(value)
-                    If stringOfTicks <> "" Then rule.DateLastUsed = stringOfTicks
+                    dateText = XMLDecode(value)
+                    If dateText <> "" Then rule.DateLastUsed = dateText
                 ElseIf key = "ConditionTypeAllWanted" Then
                     rule.ConditionTypeAllWanted = value
                 ElseIf key = "ConditionTypeToWanted" Then
@@ -447,11 +447,11 @@ Catch_Exception:
                         ' after a successful read, so later reads skip the check until it is set
                         ' again.
                         If m_CheckFolderList Then
-                            haveWeDoneItByTag = False
-                            Call CheckAndFixFolder(folder, haveWeDoneItByTag, rule.Tag)
+                            folderWasFixed = False
+                            Call CheckAndFixFolder(folder, folderWasFixed, rule.Tag)
                             ' Only the repair flag matters here. The return value of
                             ' CheckAndFixFolder is not used.
-                            If haveWeDoneItByTag Then m_SaveRules = True
+                            If folderWasFixed Then m_SaveRules = True
                         End If
                         rule.MonitoredFolderList.Add(folder)
                         ' Keep a unique list of folders for all monitor folders in all active rules
@@ -595,8 +595,8 @@ Catch_Exception:
             xmlNodeList = Nothing
             rule = Nothing
         Next
-        xmlListOfAllAccountss = Nothing
-        xmlSingleAccount = Nothing
+        xmlRulesElements = Nothing
+        xmlRulesElement = Nothing
         xmlDoc = Nothing
 
 
@@ -622,46 +622,46 @@ Catch_Exception:
     ''' Check Folder and see if EntryID/StoreID pair are OK.
     ''' </summary>
     ''' <param name="myFolder">Folder object with pathname and storeid/entryid to be checked.</param>
-    ''' <param name="FitIt">Boolean flag indicating if pair is wrong and has been fixed.  Only relevant if myFolder points
+    ''' <param name="FixedIt">Boolean flag indicating if pair is wrong and has been fixed.  Only relevant if myFolder points
     ''' to an existing folder.</param>
     ''' <returns>Boolean flag indicating if folder exists.  This flag does NOT indicated if the storeid/entryid has been fixed.
-    ''' Use myFolder.Success to check for this.</returns>
+    ''' Use FixedIt to check for this.</returns>
     ''' <remarks>During upgrade to 7.6 both StoreID and EntryID were changed so none of them match anymore.  This fixes that issue for
     ''' existing folders.  At later stage we may be able to recover moved folders.  Only the FullPathName of a Folder object is trusted.
     ''' The other two, EntryID and StoreID, cannot be trusted anymore.</remarks>
-    Private Function CheckAndFixFolder(ByRef myFolder As COutlookFolder, ByRef FitIt As Boolean,
+    Private Function CheckAndFixFolder(ByRef myFolder As COutlookFolder, ByRef FixedIt As Boolean,
                                        ByVal Tag As String) As Boolean
 
         On Error GoTo Catch_Exception
 
         Dim info As String = YSUtil_GetAppTitle
-        Dim KL As String = myFolder.FullPathName
+        Dim folderPath As String = myFolder.FullPathName
         Dim revisedFolder As Redemption.RDOFolder
 
         ' A zero length counts as False, so an empty path is reported as a missing folder.
-        If KL.Length Then
-            revisedFolder = m_rdoSession.GetFolderFromPath(KL)
+        If folderPath.Length Then
+            revisedFolder = m_rdoSession.GetFolderFromPath(folderPath)
             If Not revisedFolder Is Nothing Then
                 ' Both ids must match for the stored folder to count as valid. The path is the
                 ' value relied on, and the ids are rewritten from it.
                 If revisedFolder.EntryID = myFolder.EntryId And revisedFolder.StoreID = myFolder.StoreId Then
-                    WriteToLog("CheckAndFixFolder", "Folder " & KL & " in rule " & Tag & " found.")
+                    WriteToLog("CheckAndFixFolder", "Folder " & folderPath & " in rule " & Tag & " found.")
                     Return True
                 Else
-                    YSUtil_MsgBox("Folder " & KL & " in rule " & Tag & " fixed.", , "AutoPrintPro.CheckAndFixFolder")
+                    YSUtil_MsgBox("Folder " & folderPath & " in rule " & Tag & " fixed.", , "AutoPrintPro.CheckAndFixFolder")
                     myFolder.EntryId = revisedFolder.EntryID
                     myFolder.StoreId = revisedFolder.StoreID
-                    ' A repaired folder still returns False. Callers must read FitIt, not the
+                    ' A repaired folder still returns False. Callers must read FixedIt, not the
                     ' return value, to learn that a save is needed.
-                    FitIt = True
+                    FixedIt = True
                 End If
             End If
         Else
             revisedFolder = Nothing
         End If
         If revisedFolder Is Nothing Then
-            YSUtil_MsgBox("Folder " & KL & " in rule " & Tag & " missing.", , "AutoPrintPro.CheckAndFixFolder")
-            MessageBox.Show("Folder " & KL & " in rule " & Tag & " missing.", "Folder Path Not Found", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            YSUtil_MsgBox("Folder " & folderPath & " in rule " & Tag & " missing.", , "AutoPrintPro.CheckAndFixFolder")
+            MessageBox.Show("Folder " & folderPath & " in rule " & Tag & " missing.", "Folder Path Not Found", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If
 
         Return False
@@ -670,8 +670,8 @@ Catch_Exception:
         ' Covers GetFolderFromPath failing for a path it cannot resolve. That case is reported as
         ' missing as well as an error.
         If revisedFolder Is Nothing Then
-            YSUtil_MsgBox("Folder " & KL & " in rule " & Tag & " missing.", , "AutoPrintPro.CheckAndFixFolder")
-            MessageBox.Show("Folder " & KL & " in rule " & Tag & " missing.", "Folder Path Not Found", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            YSUtil_MsgBox("Folder " & folderPath & " in rule " & Tag & " missing.", , "AutoPrintPro.CheckAndFixFolder")
+            MessageBox.Show("Folder " & folderPath & " in rule " & Tag & " missing.", "Folder Path Not Found", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If
         Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "AutoPrintPro.CheckAndFixFolder")
         Return False

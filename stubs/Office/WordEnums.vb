@@ -35,9 +35,9 @@ Namespace Microsoft.Office.Interop.Word
         wdFormatPDF = 17
     End Enum
 
-    Public Enum WdStoryType
-        wdMainTextStory = 1
-        wdTextFrameStory = 5
+    Public Enum WdUnits
+        wdLine = 5
+        wdStory = 6
     End Enum
 
     Public Enum WdMovementType

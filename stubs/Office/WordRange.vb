@@ -141,8 +141,6 @@ Namespace Microsoft.Office.Interop.Word
 
     ''' <summary>The selection of a document's window; it starts as an empty range at the top.</summary>
     Public Class Selection
-        Private Const wdLine As Integer = 5
-        Private Const wdStory As Integer = 6
         Private ReadOnly m_document As Document
         Private ReadOnly m_span As Range
 
@@ -152,14 +150,14 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         ''' <summary>
-        ''' Moves to the start of the story (Unit 6) or of the current line (other units; a line is a
+        ''' Moves to the start of the story (wdStory) or of the current line (other units; a line is a
         ''' paragraph here), extending the selection with Extend 1. Returns how far the start moved.
         ''' </summary>
         Public Function HomeKey(Optional Unit As Object = Nothing, Optional Extend As Object = Nothing) As Integer
             Dim oldStart As Integer = m_span.StartOffset
             Dim oldEnd As Integer = oldStart + m_span.Text.Length
             Dim home As Integer = 0
-            If Not (IsGiven(Unit) AndAlso CInt(Unit) = wdStory) AndAlso oldStart > 0 Then
+            If Not (IsGiven(Unit) AndAlso CInt(Unit) = WdUnits.wdStory) AndAlso oldStart > 0 Then
                 home = m_document.Text.LastIndexOf(vbCr, oldStart - 1) + 1
             End If
             If IsGiven(Extend) AndAlso CInt(Extend) = WdMovementType.wdExtend Then
