@@ -198,7 +198,7 @@ Public Class COutlookFolders
     ''' On error a message is shown and Nothing is returned.
     ''' </summary>
     Function AsAList(Optional ByVal delimiter As String = "; ") As String
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Dim index As Integer
 
@@ -216,7 +216,7 @@ Public Class COutlookFolders
         AsAList = curStr
 
         Exit Function
-L0:
+Err_Handler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description,, "AutoPrintPro.COutlookFolders.AsAList")
 
     End Function
@@ -225,7 +225,7 @@ L0:
     ''' argument prefixes every line for indentation.
     ''' </summary>
     Function ToXML(Optional ByVal spaces As String = "") As String
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Dim outString As String = spaces & "<MonitoredFolders>" & vbCrLf
         Dim index As Integer
@@ -248,7 +248,7 @@ L0:
         ToXML = outString & spaces & "</MonitoredFolders>" & vbCrLf
 
         Exit Function
-L0:
+Err_Handler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "AutoPrintPro.COutlookFolders.ToXML")
 
     End Function
@@ -256,7 +256,7 @@ L0:
     ''' A match needs both entry id and store id to be equal. Name and path are ignored.
     ''' </summary>
     Function Find(ByVal myFolder As COutlookFolder) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Find = False
 
@@ -276,7 +276,7 @@ L0:
         Next
 
         Exit Function
-L0:
+Err_Handler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "AutoPrintPro.COutlookFolders.Find")
     End Function
     Sub Clear()
@@ -284,10 +284,10 @@ L0:
     End Sub
     Public ReadOnly Property Count() As Integer
         Get
-            On Error GoTo L0
+            On Error GoTo Err_Handler
             Return m_folders.Count
             Exit Property
-L0:
+Err_Handler:
             YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description,, "AutoPrintPro.COutlookFolders.Count")
         End Get
     End Property
@@ -296,10 +296,10 @@ L0:
     ''' </summary>
     Default Public ReadOnly Property Item(ByVal index As Integer) As COutlookFolder
         Get
-            On Error GoTo L0
+            On Error GoTo Err_Handler
             Return CType(m_folders(index), COutlookFolder)
             Exit Property
-L0:
+Err_Handler:
             YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description,, "AutoPrintPro.COutlookFolders.Item")
 
         End Get
@@ -308,7 +308,7 @@ L0:
     ''' No duplicate check is made here. Find is the separate check for an existing folder.
     ''' </summary>
     Function Add(ByVal myFolder As COutlookFolder) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Add = False
 
@@ -317,7 +317,7 @@ L0:
         Return True
 
         Exit Function
-L0:
+Err_Handler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description,, "AutoPrintPro.COutlookFolders.Add")
     End Function
 

@@ -75,7 +75,7 @@ Public Class CPrintItem
 
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining Or System.Runtime.CompilerServices.MethodImplOptions.NoOptimization)> _
     Public Function PrintItem() As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Dim myRealAttachments As CRealAttachments
         Dim j As Integer
@@ -175,7 +175,7 @@ Public Class CPrintItem
                     WriteToLog("PrintItem", "Warning: Failed to save in original format, downgrading to plain HTML")
                 End If  ' This fallback to HTML may reduce quality, but failing is worse.
 
-                On Error GoTo L0
+                On Error GoTo Err_Handler
 
                 debugSection = 125
                 Dim MailboxOwnerName As String
@@ -421,7 +421,7 @@ Public Class CPrintItem
         ProcessInfo.success = printSuccess
         Exit Function
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
 
@@ -436,7 +436,7 @@ L0:
     End Sub
 
     Private Function GetTheDefaultPrinter() As String
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Dim myDefaultPrinter As New StringBuilder(256)
         Dim myBufferSize As Integer = myDefaultPrinter.Capacity
@@ -445,13 +445,13 @@ L0:
 
         Return myDefaultPrinter.ToString
 
-L0:
+Err_Handler:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "AutoPrintPro.GetTheDefaultPrinter")
         Return Nothing
     End Function
 
     Public Function RestoreDefaultPrinter() As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         RestoreDefaultPrinter = False
         Dim myCurrentDefaultPrinter As String = GetTheDefaultPrinter()
@@ -467,7 +467,7 @@ L0:
 
         Return True
 
-L0:
+Err_Handler:
         ElnetoShared.CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "AutoPrintPro.PrintItem.RestoreDefaultPrinter")
         Return RestoreDefaultPrinter
 
@@ -636,7 +636,7 @@ L0:
         End If
     End Function
     Private Function CheckForExceptions(ByVal attachmentName As String, ByVal exceptionsList As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         CheckForExceptions = False
         Dim myExceptionsListDelimiter As String = ";"
 
@@ -657,7 +657,7 @@ L0:
 
         Exit Function
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
 
@@ -714,7 +714,7 @@ L0:
     Private Function PrintPPT(ByVal powerpointPPTFileName As String) As Boolean
         '*** JIT Copy to PDF, to print with system.
         Dim myPrintFileName As String = String.Empty
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         'NOTE: Use 32-bit VCOMPONENTS if in 64, or 64 if 64-bit
         Dim debugSection As Integer
         Dim myApp As Microsoft.Office.Interop.PowerPoint.Application
@@ -860,7 +860,7 @@ L0:
 
         Return True
 
-L0:
+Err_Handler:
         Dim msg As String = "Error occurred at line " & debugSection & ".  Reason: " & Err.Description
         ElnetoShared.CYSUtil.YSUtil_MsgBox(msg, MsgBoxResult.Ok, "AutoPrintPro.PrintPPT")
         Exit Function
@@ -871,7 +871,7 @@ L0:
         Dim Shell As Object
         Dim myPrintFileName As String = ProcessInfo.PrintFileName
 
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         PrintPDF = False
 
         Dim mycheck As New CProcessList
@@ -1047,7 +1047,7 @@ L0:
 
         Exit Function
 
-L0:
+Err_Handler:
 
         Dim msg As String = "Error occurred. Reason: " & Err.Description
 
@@ -1111,7 +1111,7 @@ L0:
     End Function
 
     Public Function PrintDOC(ByVal fileName As String, ByVal removeHeaders As Boolean, ByVal mailboxOwnerName As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         PrintDOC = False
 
         Dim debugSection As Integer = 2
@@ -1196,7 +1196,7 @@ L0:
         CloseWord()
         Exit Function
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
 
@@ -1303,7 +1303,7 @@ L0:
     End Function
 
     Private Sub RemoveEmailHeader(ByVal myWordDoc As Microsoft.Office.Interop.Word.Document)
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         ' check first line to see if an email header needs deleting
         ' then quit if no other header info needs deleting (ie. no date in outlook 03 format)
@@ -1418,7 +1418,7 @@ L0:
 
         Exit Sub
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
 
@@ -1428,7 +1428,7 @@ L0:
     End Sub
 
     Private Sub PrependAccountName(ByVal mailboxOwnerName As String, ByVal myWordDoc As Microsoft.Office.Interop.Word.Document)
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         Dim myLine As Microsoft.Office.Interop.Word.Shape
         Dim myLineFormat As Microsoft.Office.Interop.Word.LineFormat
         Dim mydebug As Integer = 2
@@ -1497,7 +1497,7 @@ L0:
 
         Exit Sub
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
         Dim myErrorText As String
@@ -1509,7 +1509,7 @@ L0:
     End Sub
 
     Private Function FetchMailboxOwnerName(ByVal myRDOMail As RDOMail) As String
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         Dim myDebug As Integer = 4
         Dim currentUserName As String
         Dim myOwner As Redemption.RDOAddressEntry
@@ -1545,7 +1545,7 @@ L0:
         FetchMailboxOwnerName = myMailBoxOwnerName
 
         Exit Function
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
         Dim myErrorText As String
@@ -1559,7 +1559,7 @@ L0:
     End Function
 
     Private Function AddBasicPageNumbers(ByVal myWordDoc As Microsoft.Office.Interop.Word.Document) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         AddBasicPageNumbers = False
 
         Dim mydebug As Integer
@@ -1595,7 +1595,7 @@ L0:
 
         Return True
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
         Dim myErrorText As String
@@ -1625,7 +1625,7 @@ L0:
         Dim Temp As Object = Nothing
         Dim myUpdateLinks As Integer = 2
         Dim debugSection As Integer = 2
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         PrintXLS = False
 
         WriteToLog("PrintXLS", "Preparing to print " & strPath)
@@ -1706,7 +1706,7 @@ L0:
         myExcelWorkBooks = Nothing
         myExcelApp = Nothing
         Exit Function
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
 
@@ -1716,7 +1716,7 @@ L0:
     End Function
 
     Public Function PrintHTML(ByVal strPath As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         PrintHTML = False
 
 
@@ -1726,7 +1726,7 @@ L0:
         myPrintHTML = Nothing
         Exit Function
 
-L0:
+Err_Handler:
         Dim myIntLineNo As Integer
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
@@ -1741,7 +1741,7 @@ L0:
         extension = System.IO.Path.GetExtension(wordDocFileName)
         extension = extension.ToUpper
 
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         SaveDOCAsPDF = ""
         If True Then
             Dim WordDoc As Microsoft.Office.Interop.Word.Document
@@ -1773,7 +1773,7 @@ L0:
                     End If
                     embeddedImage = Nothing
                     Err.Clear()
-                    On Error GoTo L0
+                    On Error GoTo Err_Handler
                 Next i
 
 
@@ -1811,7 +1811,7 @@ L0:
 
 
                         Err.Clear()
-                        On Error GoTo L0
+                        On Error GoTo Err_Handler
 
 
                     Next
@@ -1837,7 +1837,7 @@ L0:
 
         Exit Function
 
-L0:
+Err_Handler:
         Dim myText As String
         Dim myErr As ErrObject = Err()
 
@@ -1852,7 +1852,7 @@ L0:
         'NOTE: Use 32-bit VCOMPONENTS if in 64, or 64 if 64-bit (Power Pack June 2013)
 
         Dim Shell As Object
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         PrintImage = False
 
         'then call the exe and confirm it is not still running
@@ -1953,7 +1953,7 @@ L0:
         WriteToLog("PrintItem", "Successfully submitted image print job")
         Return True
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
         Dim myErrorText As String
@@ -1963,7 +1963,7 @@ L0:
         ElnetoShared.CYSUtil.YSUtil_MsgBox(myErrorText, MsgBoxResult.Ok, "AutoPrintPro.PrintImage")
     End Function
     Public Function PrintZip(ByVal strPath As String, ByVal printEverything As Boolean) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
         PrintZip = False
 
         Dim zipFileName As String
@@ -2130,7 +2130,7 @@ L0:
 
         Exit Function
 
-L0:
+Err_Handler:
         Dim msg As String
         Dim myErr As ErrObject = Err()
         msg = "Error occurred at line: " & debugSection & ".  Reason: " & myErr.Description
@@ -2140,7 +2140,7 @@ L0:
 
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining Or System.Runtime.CompilerServices.MethodImplOptions.NoOptimization)> _
     Public Function PrintItemAttachment(ByVal myRDOEmail As Redemption.RDOMail, ByVal printEverything As Boolean) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Dim myRealAttachments As CRealAttachments
         Dim j As Integer
@@ -2237,7 +2237,7 @@ L0:
                     WriteToLog("PrintItem", "Warning: Failed to save in original format, downgrading to plain HTML")
                 End If  ' This fallback to HTML may reduce quality, but failing is worse.
 
-                On Error GoTo L0
+                On Error GoTo Err_Handler
 
                 debugSection = 125
                 Dim MailboxOwnerName As String
@@ -2472,7 +2472,7 @@ L0:
 
         Exit Function
 
-L0:
+Err_Handler:
         Dim errDescription As String
         Dim myErr As ErrObject = Err()
 

@@ -14,10 +14,10 @@ Public Class CPrinterSettings
     ''' <summary>
     ''' Returns the saved page settings for printerName, or a new PageSettings aimed at that printer
     ''' when no file exists. Unlike PageSetup, this does not repair an unreadable file; a failed
-    ''' read goes to L0.
+    ''' read goes to Err_Handler.
     ''' </summary>
     Public Function FetchPageSettings(printerName As String) As PageSettings
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Dim myPageSettings As PageSettings = Nothing
         Dim myPageSettingsX As PageSettings
@@ -62,7 +62,7 @@ Scoot:
 
 136:    Return myPageSettingsX
 
-L0:
+Err_Handler:
 
         ' The number shown is the stage value (2, 4, 6 or 8), not a source line.
         YSUtil_MsgBox("Error occurred at line " & mintStage & ".  Reason: " & Err.Description, MsgBoxResult.Ok, mcstrMethodName)
@@ -73,11 +73,11 @@ L0:
 138:    Return myPageSettingsX.PrinterSettings.DefaultPageSettings
     End Function
     ''' <summary>
-    ''' Returns Nothing only when an error reaches L0. Otherwise it returns a PrinterSettings, built
+    ''' Returns Nothing only when an error reaches Err_Handler. Otherwise it returns a PrinterSettings, built
     ''' with one uncollated copy when none was loaded.
     ''' </summary>
     Public Function FetchPrinterSettings(printerName As String) As PrinterSettings
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Dim myPageSettings As PageSettings = Nothing
         Dim printerSettings As PrinterSettings = Nothing
@@ -109,7 +109,7 @@ Scoot:
 
 128:    Return printerSettings
 
-L0:
+Err_Handler:
 
         YSUtil_MsgBox("Error occurred at line " & mintStage & ".  Reason: " & Err.Description, MsgBoxResult.Ok, mcstrMethodName)
 
@@ -121,7 +121,7 @@ L0:
     ''' only on error; a cancelled dialog still returns True.
     ''' </summary>
     Public Function PageSetup(printerName As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         ' AllowPrinter is False, so the user cannot switch printers here, and the file name built
         ' from printerName still matches when saving.
@@ -138,7 +138,7 @@ L0:
 
         ' Copies and Collate fall back to values stored with GetSetting under section
         ' AutoPrintPro. A stored copy count that is not a number, or is above 32767, fails CShort
-        ' and ends in L0.
+        ' and ends in Err_Handler.
         Dim printerSettings As PrinterSettings
         Dim dialogResult As DialogResult
 
@@ -227,7 +227,7 @@ Scoot:
 
 202:    Return True
 
-L0:
+Err_Handler:
         Dim strError As String = "Error occurred at line " & mintStage & ".  Reason: " & Err.Description
 204:    YSUtil_MsgBox(strError, MsgBoxResult.Ok, mcstrMethodName)
 
@@ -240,7 +240,7 @@ L0:
     ''' on OK, and the name passed in on cancel or error.
     ''' </summary>
     Public Function PrinterSetup(printerName As String) As String
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Const mcstrMethodName = "AutoPrintPro.cmdEmailPrinterSetup"
 
@@ -348,7 +348,7 @@ L0:
 
 Scoot:
         Exit Function
-L0:
+Err_Handler:
         Dim strNewError As String = Err.Description
         Dim strError As String = "Error occurred at line " & intStage & ".  Reason: " & strNewError
 212:    YSUtil_MsgBox(strError, MsgBoxResult.Ok, mcstrMethodName)
@@ -362,7 +362,7 @@ L0:
     ''' repaired. Returns printerName in every case, including on error.
     ''' </summary>
     Public Function CheckPrinterSetup(printerName As String) As String
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Const mcstrMethodName = "AutoPrintPro.cmdEmailPrinterSetup"
 
@@ -426,7 +426,7 @@ L0:
 
 Scoot:
         Exit Function
-L0:
+Err_Handler:
         Dim strNewError As String = Err.Description
         Dim strError As String = "Error occurred at line " & intStage & ".  Reason: " & strNewError
 158:    YSUtil_MsgBox(strError, MsgBoxResult.Ok, mcstrMethodName)
@@ -441,7 +441,7 @@ L0:
     ''' succeeds.
     ''' </summary>
     Private Function ReadMyPageSettings(myPageSettingsFile As String) As PageSettings
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Const mcstrMethodName = "AutoPrintPro.ReadMyPageSettings"
         Dim myPageSettings As New PageSettings
@@ -458,7 +458,7 @@ L0:
 Scoot:
         Return myPageSettings
 ' Execution falls off End Function after this handler, so the result is Nothing.
-L0:
+Err_Handler:
         Dim strError As String = "Error occurred.  Reason: " & Err.Description
 108:    YSUtil_MsgBox(strError, MsgBoxResult.Ok, mcstrMethodName)
 110:    Err.Clear()
@@ -474,7 +474,7 @@ L0:
     ''' Boolean result.
     ''' </summary>
     Private Function StripUnicodeCharacters(myPageSettingsFile As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Const mcstrMethodName = "AutoPrintPro.StripUnicodeCharacters"
         Dim objReader As IO.StreamReader
@@ -507,7 +507,7 @@ L0:
 
 Scoot:
         Return True
-L0:
+Err_Handler:
         Dim strError As String = "Error occurred at line " & intStage & ".  Reason: " & Err.Description
 134:    YSUtil_MsgBox(strError, MsgBoxResult.Ok, mcstrMethodName)
 
@@ -519,7 +519,7 @@ L0:
     ''' printable ASCII.
     ''' </summary>
     Private Function RemoveUnicode(myInputString As String) As String
-        On Error GoTo L0
+        On Error GoTo Err_Handler
 
         Const mcstrMethodName = "AutoPrintPro.RemoveUnicode"
         ' A character outside the Basic Multilingual Plane is two code units, so it becomes xx.
@@ -535,7 +535,7 @@ L0:
 Scoot:
         Return myFinalString
 ' On error the function falls through and returns Nothing.
-L0:
+Err_Handler:
         Dim strError As String = "Error occurred.  Reason: " & Err.Description
 104:    YSUtil_MsgBox(strError, MsgBoxResult.Ok, mcstrMethodName)
     End Function
