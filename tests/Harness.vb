@@ -13,7 +13,7 @@ Imports Xunit
 ''' <summary>
 ''' Plays the engine for one test: fresh settings and rules file, an Outlook store with its Inbox, the module
 ''' made by its ProgId and started as the engine starts it, the dialogs it shows answered from a background
-''' thread, and the CUPS jobs (PDFs of the cups-pdf queue) that the test caused.
+''' thread, and the CUPS jobs that the test caused (their documents in the spool).
 ''' </summary>
 Public Class Harness
     Implements IDisposable

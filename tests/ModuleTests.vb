@@ -10,9 +10,9 @@ Public Class ModuleTests
 
     <Fact>
     Public Sub StartupSavesTheAddInIdAndReadsTheUsersWordOptions()
-        Using user = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\16.0\Word\Options")
-            user.SetValue("CheckSpellingAsYouType", 1, RegistryValueKind.DWord)
-            user.SetValue("CheckGrammarAsYouType", 0, RegistryValueKind.DWord)
+        Using wordOptions = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Office\16.0\Word\Options")
+            wordOptions.SetValue("CheckSpellingAsYouType", 1, RegistryValueKind.DWord)
+            wordOptions.SetValue("CheckGrammarAsYouType", 0, RegistryValueKind.DWord)
         End Using
         GlobalShared.m_WordSetting = Nothing
         Try

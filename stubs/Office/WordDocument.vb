@@ -56,12 +56,6 @@ Namespace Microsoft.Office.Interop.Word
             Return New Range(Me, first, last)
         End Function
 
-        Public ReadOnly Property Content As Range
-            Get
-                Return New Range(Me, 0, m_text.Length)
-            End Get
-        End Property
-
         Public ReadOnly Property ActiveWindow As Window
             Get
                 Return m_window

@@ -149,8 +149,8 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ContentType As String = "application/octet-stream"
         ''' <summary>True for an inline image that the HTML body shows by cid:.</summary>
         Public Hidden As Boolean
-        ''' <summary>Outlook's attachment type: 1 by value, 5 embedded item, 6 OLE.</summary>
-        Public AttachmentType As Integer = 1
+        ''' <summary>Outlook's attachment type: by value, embedded item or OLE.</summary>
+        Public AttachmentType As Integer = Redemption.rdoAttachmentType.olByValue
     End Class
 
     ''' <summary>

@@ -94,14 +94,14 @@ Namespace Microsoft.Office.Interop.Outlook
                         End Using
                         attachment.FileName = If(inner.FileName, SafeFileName(inner.Subject) & ".msg")
                         attachment.ContentType = "application/vnd.ms-outlook"
-                        attachment.AttachmentType = 5
+                        attachment.AttachmentType = Redemption.rdoAttachmentType.olEmbeddeditem
                     Else
                         Dim part As MsgReader.Outlook.Storage.Attachment = DirectCast(item, MsgReader.Outlook.Storage.Attachment)
                         attachment.Data = If(part.Data, New Byte() {})
                         attachment.FileName = If(part.FileName, "")
                         attachment.ContentId = If(part.ContentId, "")
                         attachment.ContentType = If(part.MimeType, "application/octet-stream")
-                        attachment.AttachmentType = If(part.OleAttachment, 6, 1)
+                        attachment.AttachmentType = If(part.OleAttachment, Redemption.rdoAttachmentType.olOLE, Redemption.rdoAttachmentType.olByValue)
                     End If
                     attachment.DisplayName = attachment.FileName
                     message.Attachments.Add(attachment)
@@ -177,7 +177,7 @@ Namespace Microsoft.Office.Interop.Outlook
                 attachment.DisplayName = attachment.FileName
                 attachment.ContentType = "message/rfc822"
                 attachment.Data = MimeBytes(inner)
-                attachment.AttachmentType = 5
+                attachment.AttachmentType = Redemption.rdoAttachmentType.olEmbeddeditem
                 message.Attachments.Add(attachment)
             ElseIf TypeOf entity Is TextPart AndAlso Not entity.IsAttachment AndAlso DirectCast(entity, TextPart).IsHtml AndAlso message.HTMLBody = "" Then
                 message.HTMLBody = DirectCast(entity, TextPart).Text
@@ -305,13 +305,13 @@ Namespace Microsoft.Office.Interop.Outlook
         ''' </summary>
         Public Sub SaveAs(message As MessageData, path As String, type As Integer)
             Select Case type
-                Case 5
+                Case Redemption.rdoSaveAsType.olHTML
                     File.WriteAllText(path, HtmlPage(message, HeaderNames), New UTF8Encoding(False))
-                Case 10
+                Case Redemption.rdoSaveAsType.olMHTML
                     WriteMhtml(message, path, HeaderNames)
-                Case 1040
+                Case Redemption.rdoSaveAsType.olMHTMLWithAddresses
                     WriteMhtml(message, path, HeaderAddresses)
-                Case 1041
+                Case Redemption.rdoSaveAsType.olMHTMLNoHeaders
                     WriteMhtml(message, path, HeaderNone)
                 Case Else
                     Throw New ArgumentException("Save type " & type & " is not supported.")
