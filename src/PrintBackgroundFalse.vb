@@ -28,11 +28,9 @@ Public Class PrintBackgroundFalse
             isGood = True
 
         Catch ex As Exception
-            Dim str1, str2, strDes As String
+            Dim strDes As String
             Try
-                str1 = "PrintDOC"
-                str2 = "Warning: Failed to print.  Reason: " & ex.Message
-                WriteToLog(str1, str2)
+                WriteToLog("PrintDOC", "Warning: Failed to print.  Reason: " & ex.Message)
                 strDes = "Range: " & ProcessInfo.myPrintOutRange.ToString & vbCrLf &
                     "Copies: " & ProcessInfo.settingCopies.ToString & vbCrLf &
                     "Pages: " & ProcessInfo.settingPages & vbCrLf &
