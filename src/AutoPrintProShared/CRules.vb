@@ -116,7 +116,7 @@ Catch_Exception:
     ''' <summary>
     ''' Find the Rule with the given Tag.  Possible more than one Rule with the same Tag
     ''' </summary>
-    ''' <param name="lookForTag">Tag of the account to look for.</param>
+    ''' <param name="lookForTag">Tag of the rule to look for.</param>
     ''' <returns>A Rule object, if it was found.  It returns Nothing if it wasn't found.</returns>
     Public Function FindByTag(ByVal lookForTag As String) As CRule
 
